@@ -43,7 +43,7 @@ Partial Public Class Compras
     ''' arithmetic.
     ''' </summary>
     Dim porcentaje, cantidad, costo, poriva, ultimocosto, costoBruto, porcendes, codlineanegocio, _
-     compra_verificada, costopp, costoppmaestro, costopp1, lote, vencimiento As String
+     compra_verificada, costopp, costoppmaestro, costopp1, vencimiento As String
     Dim manejavenc As Long
     Dim dia, mes, anho As Integer
 

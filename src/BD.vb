@@ -1,6 +1,3 @@
-Imports System.Configuration
-Imports System.Data.SqlClient
-
 Namespace Global.BD
 
     ''' <summary>

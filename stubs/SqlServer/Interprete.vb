@@ -90,6 +90,7 @@ Public Class Interprete
             End While
             Return True
         Catch ex As Exception
+            Console.Error.WriteLine("statement: " & If(sb Is Nothing, "", sb.ToString()))
             ses.ErrorTds(ex)
             Return False
         End Try
@@ -114,6 +115,7 @@ Public Class Interprete
                 casos -= 1
                 Continue For
             End If
+            If t.U = "VALUES" Then visto = True
             If casos > 0 OrElse Not Inicios.Contains(t.U) Then Continue For
             If t.U = "SET" AndAlso primero = "UPDATE" AndAlso Not visto Then visto = True : Continue For
             If t.U = "IF" AndAlso U(i - 1) = "TABLE" Then Continue For

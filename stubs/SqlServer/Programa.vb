@@ -2,8 +2,6 @@
 ' speaks TDS 7.4 without encryption and hands every statement to PostgreSQL through Npgsql.
 ' PG_CONNECTION names the PostgreSQL server (host, user, password); each Initial Catalog is its
 ' own PostgreSQL database, created on first use.
-Imports System.Net
-Imports System.Net.Sockets
 
 Module Programa
     Sub Main(args As String())

@@ -1,6 +1,5 @@
 ' Stand-in for SQL Server: one client connection. Reads TDS messages (PRELOGIN, LOGIN7, SQL batch,
 ' RPC sp_executesql, transaction manager requests, attention) and writes the response tokens.
-Imports System.Net.Sockets
 
 ''' <summary>A growing byte buffer with the little-endian writers that TDS tokens need.</summary>
 Public Class Buf
@@ -360,6 +359,7 @@ Public Class Sesion
 
     Public Sub ErrorTds(ex As Exception)
         Dim msg = If(TypeOf ex Is PostgresException, DirectCast(ex, PostgresException).MessageText, ex.Message)
+        Console.Error.WriteLine("error: " & msg)
         Salida.Token(&HAA, New Buf().I32(50000).B(1, 16).UsVar(msg).BVar("SqlServer").BVar("").I32(1))
     End Sub
 
@@ -439,7 +439,7 @@ Public Class Sesion
                             Salida.B(0)
                         Else
                             Dim bits = Decimal.GetBits(CDec(v))
-                            Dim m = (New BigInteger(CUInt(bits(2))) << 64) + (New BigInteger(CUInt(bits(1))) << 32) + New BigInteger(CUInt(bits(0)))
+                            Dim m = (New BigInteger(bits(2) And &HFFFFFFFFL) << 64) + (New BigInteger(bits(1) And &HFFFFFFFFL) << 32) + New BigInteger(bits(0) And &HFFFFFFFFL)
                             Dim e = (bits(3) >> 16) And 255
                             m = If(e <= escalas(i), m * BigInteger.Pow(10, escalas(i) - e), m / BigInteger.Pow(10, e - escalas(i)))
                             Dim mag(15) As Byte

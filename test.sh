@@ -13,9 +13,9 @@ if ! pg_lsclusters -h | grep -q online; then
   pg_ctlcluster "$(pg_lsclusters -h | awk 'NR==1{print $1}')" main start
   su postgres -c "psql -qc \"ALTER USER postgres PASSWORD 'postgres'\""
 fi
-dotnet build -v q -nologo stubs/SqlServer/SqlServer.vbproj
-dotnet build -v q -nologo tests/TaldaRia.Tests.vbproj
-dotnet build -v q -nologo example/Ejemplo.vbproj
+for p in stubs/SqlServer/SqlServer.vbproj tests/TaldaRia.Tests.vbproj example/Ejemplo.vbproj; do
+  dotnet build -v q -nologo -clp:ErrorsOnly "$p"
+done
 if ! (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null; then
   nohup dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll 1433 >/tmp/sqlserver-standin.log 2>&1 &
   for i in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.2; done

@@ -149,6 +149,10 @@ Partial Public Class Compras
                 porcendes = porcendes.Replace(".", "")
                 porcendes = porcendes.Replace(",", ".")
 
+                costo_promedio = detalles.Rows(I).Item("FactorPromedio")
+                costo_promedio = costo_promedio.Replace(".", "")
+                costo_promedio = costo_promedio.Replace(",", ".")
+
                 sql = ""
                 sql = "INSERT INTO COMPRASDETALLE(CODPRODUCTO, CODCOMPRA, COSTOBRUTO, COSTOPROMEDIO, " & _
                         "CANTIDADCOMPRA, IVA, COSTOUNITARIO, FECGRA, [DESC], CODSUCURSAL) " & _

@@ -535,7 +535,7 @@ Partial Public Class Compras
                       "@CODMONEDA, @COTIZACION1, @COTIZACION2) "
 
                 cmd.Parameters.Clear()
-                cmd.Parameters.AddWithValue("@CODTARJETA", detTarjeta.Rows(I)("CODTARJETA"))
+                cmd.Parameters.AddWithValue("@CODTARJETA", detFPTarjeta.Rows(I)("CODTARJETA"))
                 cmd.Parameters.AddWithValue("@NUMTARJETA", detFPTarjeta.Rows(I)("NUMERO"))
                 cmd.Parameters.AddWithValue("@IMPORTE", importe)
                 cmd.Parameters.AddWithValue("@CODMONEDA", FilaDebito("CODMONEDA"))

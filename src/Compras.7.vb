@@ -102,6 +102,7 @@ Partial Public Class Compras
             dig.Abrir(sqlc)
             sql = ""
             sql = "DELETE FROM FACTURA WHERE CODCOMPRA = " & CodCompra & " AND CODPROVEEDOR = " & CodProveedor & " "
+            cmd.Connection = sqlc
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
             EliminarDigitalizacion = True
@@ -119,6 +120,7 @@ Partial Public Class Compras
             sql = "INSERT INTO FACTURA VALUES (" & CODCOMPRA & ", " & CODPROVEEDOR & ", @ESCANEADO)"
             cmd.Connection = sqlc
             cmd.CommandText = sql
+            cmd.Parameters.Clear()
             cmd.Parameters.Add("@ESCANEADO", SqlDbType.Image).Value = FACTURA
             cmd.ExecuteNonQuery()
             insertarDigitalizacionFact = True
@@ -237,12 +239,13 @@ Partial Public Class Compras
                         End If
 
                         sql = ""
-                        ' CODDETIMAGEN equals CODIMAGEN, giving one detail row per header.
-                        ' Parameters are not cleared in this loop, so each row adds its own name,
-                        ' for example @ESCANEADO2 for row 2.
+                        ' CODDETIMAGEN equals CODIMAGEN, giving one detail row per header. Each row
+                        ' adds its own name, for example @ESCANEADO2 for row 2, after clearing the
+                        ' previous one.
                         sql = "INSERT INTO MOVIIMAGENDET (CODDETIMAGEN, CODIMAGEN, NOMBRE, FECHACREACION, FECHAMODIFICACION, IMAGEN) VALUES( " & ConPrecio & ", " & ConPrecio & ", '" & Replace(dtImagen.Rows(FilaActual).Item("NOMBRE") & "", "'", "''") & "', '" & Replace(dtImagen.Rows(FilaActual).Item("FechaCreacion") & "", "'", "''") & "', '" & Replace(dtImagen.Rows(FilaActual).Item("FechaModificacion") & "", "'", "''") & "', @ESCANEADO" & FilaActual & ") "
                         cmd.Connection = sqlc
                         cmd.CommandText = sql
+                        cmd.Parameters.Clear()
                         cmd.Parameters.Add("@ESCANEADO" & FilaActual, SqlDbType.Image).Value = dtImagen.Rows(FilaActual).Item("IMAGEN")
                         cmd.ExecuteNonQuery()
                     End If
@@ -270,7 +273,7 @@ Partial Public Class Compras
             ' get 41, 42 and so on.
             Max_Digitalizacion = funcion.ExecuteScalar_Dig("SELECT ISNULL(MAX(CODIMAGEN),0) FROM MOVIIMAGEN")
             For FilaActual = 0 To dtImagen.Rows.Count - 1 Step 1
-                If funcion.ExecuteScalar_Dig("SELECT ISNULL(NOMBRE,'') AS NOMBRE FROM MOVIIMAGENDET WHERE NOMBRE = '" & Replace(dtImagen.Rows(FilaActual).Item("Nombre") & "", "'", "''") & "'").Length > 0 Then
+                If funcion.ExecuteScalar_Dig("SELECT ISNULL(NOMBRE,'') AS NOMBRE FROM MOVIIMAGENDET WHERE NOMBRE = '" & Replace(dtImagen.Rows(FilaActual).Item("Nombre") & "", "'", "''") & "'").Length = 0 Then
                     Max_Digitalizacion = Max_Digitalizacion + 1
                     sql = ""
                     sql = "INSERT INTO MOVIIMAGEN(CODIMAGEN, CODSUCURSAL, CODUSUARIO, CODEMPRESA, FECGRA) VALUES( " & Max_Digitalizacion & ", " & Sucursal & ", " & Usuario & ", " & Empresa & ", GETDATE())"

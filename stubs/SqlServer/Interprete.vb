@@ -338,7 +338,7 @@ Public Class Interprete
             If inicio AndAlso (toks(k + 1).Tipo = "w"c OrElse toks(k + 1).Tipo = "q"c) AndAlso
                Not {"CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK"}.Contains(U(k + 1)) Then
                 Dim col = toks(k + 1)
-                Call New NpgsqlCommand("COMMENT ON COLUMN " & tabla & "." & Ident(col) & " IS '" & col.Texto.Replace("'", "''") & "'", ses.Pg).ExecuteNonQuery()
+                ses.PgSql("COMMENT ON COLUMN " & tabla & "." & Ident(col) & " IS '" & col.Texto.Replace("'", "''") & "'")
                 SyncLock ses.Ortografia
                     ses.Ortografia(col.Texto.ToLowerInvariant()) = col.Texto
                 End SyncLock

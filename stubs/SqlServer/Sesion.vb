@@ -208,7 +208,7 @@ Public Class Sesion
         Salida.Token(&HE3, New Buf().B(18, 0, 0))
     End Sub
 
-    Private Sub PgSql(sql As String)
+    Public Sub PgSql(sql As String)
         Call New NpgsqlCommand(sql, Pg).ExecuteNonQuery()
     End Sub
 

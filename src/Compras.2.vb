@@ -234,6 +234,7 @@ Partial Public Class Compras
                 sql = "UPDATE COMPRAS SET NROORDEN = " & nroordenpago & " WHERE CODCOMPRA = " & num_codigo & " AND CODEMPRESA = " & codigo_empresa & " " & vbCrLf & _
                             "UPDATE ORDENPAGO SET SALDO = SALDO - " & total_compra & " " & _
                             " WHERE NROORDEN = " & nroordenpago & " AND CODEMPRESA = " & codigo_empresa & " "
+                num_pagogastos = nroordenpago
             Else
 
                 sql = "INSERT INTO ORDENPAGO (NROORDEN, CODMONEDA, CODPROVEEDOR, CODSUCURSAL, FECORDEN, CONCEPTO, " & _

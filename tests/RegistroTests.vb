@@ -48,6 +48,7 @@ Public Class RegistroTests
         Dim codigo = d.Registrar()
         Assert.Equal(orden, CLng(Valor("SELECT NROORDEN FROM COMPRAS WHERE CODCOMPRA = " & codigo)))
         Assert.Equal(saldo - 2200D, CDec(Valor("SELECT SALDO FROM ORDENPAGO WHERE NROORDEN = " & orden)))
+        Assert.Equal(orden, CLng(Valor("SELECT O.NROORDEN FROM ORDENPAGOCHEQUE O INNER JOIN COMPRASCHEQUESEMITIDOS C ON O.CODDEBITO = C.CODDEBITO WHERE C.CODCOMPRA = " & codigo)))
     End Sub
 
     <Fact>

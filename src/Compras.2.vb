@@ -21,6 +21,21 @@ Partial Public Class Compras
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarCompra")
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
+        ' The amounts, rates, stamp and payment order arrive as text; every statement below takes
+        ' them as parameters of the shared command, which the audit clears at the end.
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@COTIZACION1", cotizacion1)
+        cmd.Parameters.AddWithValue("@COTIZACION2", cotizacion2)
+        cmd.Parameters.AddWithValue("@TOTALEXENTA", total_exenta)
+        cmd.Parameters.AddWithValue("@TOTALGRAVADA", total_gravada)
+        cmd.Parameters.AddWithValue("@TOTALIVA", total_iva)
+        cmd.Parameters.AddWithValue("@TOTALCOMPRA", total_compra)
+        cmd.Parameters.AddWithValue("@TOTALDESCUENTO", total_descuento)
+        cmd.Parameters.AddWithValue("@BASEIMPONIBLE", baseImponible)
+        cmd.Parameters.AddWithValue("@IMPORTERETENCION", importeRetencion)
+        cmd.Parameters.AddWithValue("@PORCENTAJERET", porcentajeRet)
+        cmd.Parameters.AddWithValue("@TIMBRADO", timbrado)
+        cmd.Parameters.AddWithValue("@NROORDENPAGO", nroordenpago)
 
         Dim num_codigo As Long = max.Maximo("CODCOMPRA", "COMPRAS")
         costo_promedio = 0
@@ -44,8 +59,8 @@ Partial Public Class Compras
                    "SET @CODCOMPRA = (SELECT ISNULL(MAX(CODCOMPRA),0) + 1 FROM COMPRAS )" & _
                    "INSERT INTO COMPRAS(CODCOMPRA, CODMONEDA, CODUSUARIO, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMCOMPRA, FECHACOMPRA, NUMRESPONSABLE, RES_CODEMPRESA, COTIZACION1, COTIZACION2, TOTALEXENTA, TOTALGRAVADA, TOTALIVA, TOTALCOMPRA," & _
                    "TOTALDESCUENTO, BASEIMPONIBLE, FECGRA, CODTIPOGASTODET, CODCENTRO, MODALIDADPAGO, FECHAPROCESO, IMPORTACION, IMPORTERETENCION, NROTIMBRADO, NUMEROTOL, CELGIRO) " & _
-                   " VALUES (@CODCOMPRA," & codigo_moneda & ", " & codigo_usuario & ", " & codigo_empresa & ", " & codigo_sucursal & ", " & codigo_proveedor & ", " & codigo_comprobante & ", '" & Replace(numero_compra, "'", "''") & "', '" & Replace(fecha_compra, "'", "''") & "', '" & Replace(numresponsable, "'", "''") & "', " & codigo_empresa & ", " & cotizacion1 & ", " & cotizacion2 & ", " & total_exenta & ", " & total_gravada & ", " & total_iva & ", " & total_compra & ", " & total_descuento & ", " & _
-                   baseImponible & ", GETDATE(), " & codigo_tipogastodet & ", " & codigo_centrocosto & ", " & modalidadPago & ", '" & Replace(FechaProceso, "'", "''") & "', 0, " & importeRetencion & ",  '" & Replace(numeroTimbrado, "'", "''") & "', '" & Replace(numeroPDA, "'", "''") & "', '" & Replace(CELGIRO, "'", "''") & "' ) " & vbCrLf
+                   " VALUES (@CODCOMPRA," & codigo_moneda & ", " & codigo_usuario & ", " & codigo_empresa & ", " & codigo_sucursal & ", " & codigo_proveedor & ", " & codigo_comprobante & ", '" & Replace(numero_compra, "'", "''") & "', '" & Replace(fecha_compra, "'", "''") & "', '" & Replace(numresponsable, "'", "''") & "', " & codigo_empresa & ", @COTIZACION1, @COTIZACION2, @TOTALEXENTA, @TOTALGRAVADA, @TOTALIVA, @TOTALCOMPRA, @TOTALDESCUENTO, " & _
+                   "@BASEIMPONIBLE, GETDATE(), " & codigo_tipogastodet & ", " & codigo_centrocosto & ", " & modalidadPago & ", '" & Replace(FechaProceso, "'", "''") & "', 0, @IMPORTERETENCION,  '" & Replace(numeroTimbrado, "'", "''") & "', '" & Replace(numeroPDA, "'", "''") & "', '" & Replace(CELGIRO, "'", "''") & "' ) " & vbCrLf
 
             If NumTipoComprobante = "EX" Then
                 sql += "UPDATE DETPC SET ULTIMO =  " & CLng(numero_compra) & _
@@ -231,16 +246,16 @@ Partial Public Class Compras
             sql = ""
 
             If Not nroordenpago.Trim = "" Then
-                sql = "UPDATE COMPRAS SET NROORDEN = " & nroordenpago & " WHERE CODCOMPRA = " & num_codigo & " AND CODEMPRESA = " & codigo_empresa & " " & vbCrLf & _
-                            "UPDATE ORDENPAGO SET SALDO = SALDO - " & total_compra & " " & _
-                            " WHERE NROORDEN = " & nroordenpago & " AND CODEMPRESA = " & codigo_empresa & " "
+                sql = "UPDATE COMPRAS SET NROORDEN = @NROORDENPAGO WHERE CODCOMPRA = " & num_codigo & " AND CODEMPRESA = " & codigo_empresa & " " & vbCrLf & _
+                            "UPDATE ORDENPAGO SET SALDO = SALDO - @TOTALCOMPRA " & _
+                            " WHERE NROORDEN = @NROORDENPAGO AND CODEMPRESA = " & codigo_empresa & " "
                 num_pagogastos = nroordenpago
             Else
 
                 sql = "INSERT INTO ORDENPAGO (NROORDEN, CODMONEDA, CODPROVEEDOR, CODSUCURSAL, FECORDEN, CONCEPTO, " & _
                     " IMPORTE, CODUSUARIO, CODEMPRESA, FECGRA, COTIZACION1, COTIZACION2, ESTADO, CODCOMPRA, SALDO) " & _
                     " VALUES (" & num_pagogastos & ", " & codigo_moneda & ", " & codigo_proveedor & ", " & codigo_sucursal & ", " & _
-                    " '" & Replace(fecha_compra, "'", "''") & "', '" & Replace(conceptodebito, "'", "''") & "', " & total_compra & ", " & codigo_usuario & "," & codigo_empresa & ", GETDATE(), " & cotizacion1 & ", " & cotizacion2 & ", " & estado_anulado & ", " & num_codigo & ", 0) " & vbCrLf & _
+                    " '" & Replace(fecha_compra, "'", "''") & "', '" & Replace(conceptodebito, "'", "''") & "', @TOTALCOMPRA, " & codigo_usuario & "," & codigo_empresa & ", GETDATE(), @COTIZACION1, @COTIZACION2, " & estado_anulado & ", " & num_codigo & ", 0) " & vbCrLf & _
                     " UPDATE COMPRAS SET NROORDEN = " & num_pagogastos & " WHERE CODCOMPRA = " & num_codigo & "  AND CODEMPRESA = " & codigo_empresa & " "
             End If
 
@@ -737,7 +752,7 @@ Partial Public Class Compras
                 " CONCEPTO, VALORRENTA, VALORRENTA2, EXENTA, VALORIVA, MONTO, BASE, IMPORTE, RESPONSABLE, RUCCI, FECGRA, " & vbCrLf &
                 " CODPROVEEDOR, CODMONEDA, COTIZACION1, COTIZACION2, NROTIMBRADO, FECHAEMISION, NUMEROEMISION, ESTADO, MONTORENTA, MONTOIVA, CODCOMPROBANTE) " & vbCrLf &
                 " VALUES (@CODIGO, " & codigo_usuario & ", " & codigo_empresa & ", " & codigo_sucursal & ", " & "" & "'" & detRetencion.Rows(i).Item("NUMERORET").ToString.Replace("'", "''") & "', " & "" & "'" & detRetencion.Rows(i).Item("FECHARET").ToString.Replace("'", "''") & "', " & "" & "" & vbCrLf &
-                " 'RETENCION GENERADA POR COMPRA STOCK', " & 0 & ", " & 0 & ", " & total_exenta & ", " & total_iva & ", " & total_compra & ", " & total_gravada & ", " & importeg & ", " & " '" & Replace(desResponsable, "'", "''") & "', '" & Replace(desUsuario, "'", "''") & "', GETDATE(), " & codigo_proveedor & " ," & codigo_moneda & ", " & cotizacion1g & ", " & cotizacion2g & ", " & timbrado & ", " & "" & vbCrLf &
+                " 'RETENCION GENERADA POR COMPRA STOCK', " & 0 & ", " & 0 & ", @TOTALEXENTA, @TOTALIVA, @TOTALCOMPRA, @TOTALGRAVADA, " & importeg & ", " & " '" & Replace(desResponsable, "'", "''") & "', '" & Replace(desUsuario, "'", "''") & "', GETDATE(), " & codigo_proveedor & " ," & codigo_moneda & ", " & cotizacion1g & ", " & cotizacion2g & ", @TIMBRADO, " & "" & vbCrLf &
                 " '" & detRetencion.Rows(i).Item("FECHARET").ToString.Replace("'", "''") & "', " & "" & "SUBSTRING('" & detRetencion.Rows(i).Item("NUMERORET").ToString.Replace("'", "''") & "', 7,7), " & 0 & ", " & 0 & ", " & importeg & ", " & "" & detRetencion.Rows(i).Item("CODCOMPROBANTERET") & " )" & vbCrLf &
                 "UPDATE DETPC SET ULTIMO =  SUBSTRING('" & detRetencion.Rows(i).Item("NUMERORET").ToString.Replace("'", "''") & "', 7,7) " & vbCrLf &
                 "WHERE IP = '" & Replace(IPmaquina, "'", "''") & "' AND CODEMPRESA = " & codigo_empresa & "  " & vbCrLf & _
@@ -757,10 +772,10 @@ Partial Public Class Compras
                 sql = " INSERT INTO PAGORETENFACTURA (CODRETEN, CODTIPORETEN, CODCOMPRA, IMPMONEDACOMPRA, " & vbCrLf & _
                       " CODMONEDA, COTIZACION1, COTIZACION2, PORCENTAJEIVA, IMPORTEIVA, PORCENTAJERENTA, IMPORTERENTA, " & vbCrLf & _
                       " GRAVADAMR, IVAMR, EXENTAMR, TOTALMR, CUOTA)  " & vbCrLf & _
-                      " VALUES(" & codigoretencion & ", NULL, " & num_codigo & ", " & total_compra & ", " & vbCrLf & _
-                      " " & codigo_moneda & ", " & cotizacion1 & ", " & cotizacion2 & ", " & vbCrLf & _
-                      " " & porcentajeRet & ", " & importeg & ", 0, 0, " & vbCrLf & _
-                      " " & total_gravada & "," & total_iva & ", " & total_exenta & ", " & total_compra & ", 0) "
+                      " VALUES(" & codigoretencion & ", NULL, " & num_codigo & ", @TOTALCOMPRA, " & vbCrLf & _
+                      " " & codigo_moneda & ", @COTIZACION1, @COTIZACION2, " & vbCrLf & _
+                      " @PORCENTAJERET, " & importeg & ", 0, 0, " & vbCrLf & _
+                      " @TOTALGRAVADA, @TOTALIVA, @TOTALEXENTA, @TOTALCOMPRA, 0) "
 
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()

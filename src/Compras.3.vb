@@ -94,7 +94,7 @@ Partial Public Class Compras
                         "CODUSUARIO = " & codigo_usuario & ", CODSUCURSAL = " & codigo_sucursal & ", " & _
                         "CODPROVEEDOR = " & codigo_proveedor & ", CODCOMPROBANTE = " & codigo_comprobante & ", " & _
                         "NUMCOMPRA = @NUMCOMPRA, " & _
-                        "FECHACOMPRA = '" & fecha_compra & "', " & _
+                        "FECHACOMPRA = @FECHACOMPRA, " & _
                         "COTIZACION1 = @COTIZACION1, " & _
                         "COTIZACION2 = @COTIZACION2, " & _
                         "TOTALEXENTA = @TOTALEXENTA, " & _
@@ -114,6 +114,7 @@ Partial Public Class Compras
             cmd.Parameters.Clear()
             ' A missing purchase number is stored as an empty string.
             cmd.Parameters.AddWithValue("@NUMCOMPRA", If(numero_compra, ""))
+            cmd.Parameters.AddWithValue("@FECHACOMPRA", fecha_compra)
             cmd.Parameters.AddWithValue("@COTIZACION1", cotizacion1)
             cmd.Parameters.AddWithValue("@COTIZACION2", cotizacion2)
             cmd.Parameters.AddWithValue("@TOTALEXENTA", total_exenta)
@@ -193,7 +194,7 @@ Partial Public Class Compras
                 "VALUES(@CODIGO," & cod_compra & ", " & codigo_sucursal & ", " & _
                 "@CODPRODUCTO, @NUMTPY," & _
                 "@CANTIDAD,GETDATE()," & codigo_usuario & ", " & _
-                "" & codigo_empresa & ",0,'" & fecha_compra & "')"
+                "" & codigo_empresa & ",0,@FECHACOMPRA)"
 
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
@@ -201,6 +202,7 @@ Partial Public Class Compras
                 ' Appending "" sends the card number as a string.
                 cmd.Parameters.AddWithValue("@NUMTPY", detTarjeta.Rows(I).Item("NumTpy") & "")
                 cmd.Parameters.AddWithValue("@CANTIDAD", cantidad)
+                cmd.Parameters.AddWithValue("@FECHACOMPRA", fecha_compra)
                 cmd.ExecuteNonQuery()
                 cmd.Parameters.Clear()
             Next

@@ -33,6 +33,18 @@ Public Class ModificacionTests
         Assert.Equal(1, CInt(Valor("SELECT COUNT(*) FROM COMPRASPORCENPRECIO WHERE CODCOMPRA = " & codigo)))
         Assert.Equal("0009", Valor("SELECT NUMTPY FROM TPY WHERE CODCOMPRA = " & codigo))
         Assert.Equal(1300D, CDec(Valor("SELECT PRECIOVENTA FROM PRECIO WHERE CODPRODUCTO = 1 AND CODSUCURSAL = 2 AND CODTIPOCLIENTE = 1")))
+        ' A client culture that writes the month first stores the same purchase date.
+        Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Dim lineas2 = Linea("3")
+        lineas2.Rows(0)("costo") = "1000"
+        Try
+            Assert.True(Modificar(codigo, lineas2))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+        Assert.Equal("20/12/2026", New Compras().DsRecorrerDescripcion(codigo, 1).Rows(0)("FECHACOMPRA"))
+        Assert.Equal(#12/20/2026#, CDate(Valor("SELECT FECHACOMPRA FROM TPY WHERE CODCOMPRA = " & codigo)))
     End Sub
 
     <Fact>

@@ -811,7 +811,7 @@ Partial Public Class Compras
 
             Try
                 myTrans.Rollback("InsertarCompra")
-            Catch ex1 As SqlException
+            Catch ex1 As Exception
                 MsgBox(ex1.ToString)
                 If Not myTrans.Connection Is Nothing Then
                     Return 0

@@ -417,7 +417,7 @@ Partial Public Class Compras
                 ' Rolling back by the name given at BeginTransaction undoes the whole transaction.
                 myTrans.Rollback("ModificarCompras")
 
-            Catch err As SqlException
+            Catch err As Exception
                 ' If the rollback itself fails while the transaction still has a connection, the
                 ' method returns False without showing a message. Finally still runs.
                 If Not myTrans.Connection Is Nothing Then

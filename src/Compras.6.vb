@@ -704,14 +704,14 @@ Partial Public Class Compras
             ModificarFormaPagoANTERIOR = True
 
         Catch e As Exception
-            ' If the rollback itself fails with a SqlException while the transaction still has a
+            ' If the rollback itself fails while the transaction still has a
             ' connection, the method returns False without showing the original error. Otherwise
             ' it falls through and shows it.
             Try
                 myTrans.Rollback("ModificarCompras")
 
 
-            Catch ex As SqlException
+            Catch ex As Exception
                 MsgBox(ex.ToString)
 
                 If Not myTrans.Connection Is Nothing Then

@@ -10,8 +10,8 @@ Partial Public Class Compras
 #Region "RECORRER"
     ''' <summary>
     ''' Fills the shared dtCodigo field and returns that same instance, so each call clears the rows
-    ''' of the table handed out by the previous call. A failed query returns the table empty, with
-    ''' no message. Only purchases whose ESTADO is NULL are listed.
+    ''' of the table handed out by the previous call. A failed query is shown and returns the table
+    ''' empty. Only purchases whose ESTADO is NULL are listed.
     ''' </summary>
     Public Function DsRecorrerCodigo(ByVal codigo_empresa As Int64) As DataTable
         dtCodigo.Rows.Clear()
@@ -24,7 +24,7 @@ Partial Public Class Compras
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
-
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -277,7 +277,7 @@ SELECT P.CODPRODUCTO, RTRIM(P.DESPRODUCTO) AS DESPRODUCTO, P.CODFAMILIA, P.CODLI
             da = New SqlDataAdapter(cmd)
             da.Fill(dt)
         Catch ex As Exception
-
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try

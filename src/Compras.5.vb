@@ -48,8 +48,8 @@ Partial Public Class Compras
                   "WHERE O.CODORDENCOMPRA = " & codigo & " " & _
                   "ORDER BY D.LINEANUMERO "
         End If
-        ' A query error leaves the table empty, because its rows were cleared before the fill.
-        ' Only the credit note, withholding and expense methods display the error.
+        ' A query error is shown and leaves the table empty, because its rows were cleared before
+        ' the fill.
         Try
             ' The command is re-pointed on every call because DsRecorrerDetalleTipoGasto replaces
             ' both sqlc and cmd.
@@ -58,6 +58,7 @@ Partial Public Class Compras
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDetalle)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ' The connection is closed whether or not the fill succeeds.
             ser.Cerrar(sqlc)
@@ -92,6 +93,7 @@ Partial Public Class Compras
             da = New SqlDataAdapter(cmd)
             da.Fill(dtFormaPago)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -122,6 +124,7 @@ Partial Public Class Compras
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCheque)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -143,6 +146,7 @@ Partial Public Class Compras
             da = New SqlDataAdapter(cmd)
             da.Fill(dtTarjeta)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try

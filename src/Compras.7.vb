@@ -152,7 +152,7 @@ Partial Public Class Compras
 
         sql = ""
         sql = "SELECT IMAGEN FROM FACTURA WHERE CODCOMPRA = " & (codigo_de_busqueda) & " AND CODPROVEEDOR = " & (codigo_proveedor) & ""
-        ' Errors are swallowed, so a failure returns an empty table.
+        ' An error is shown and leaves the table empty.
         Try
 
             cmd.Connection = sqlc
@@ -161,6 +161,7 @@ Partial Public Class Compras
             da.Fill(dtImagen)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -182,6 +183,7 @@ Partial Public Class Compras
             da.Fill(dtImagenCodigo)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -204,6 +206,7 @@ Partial Public Class Compras
             da.Fill(dtImagen)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try

@@ -103,6 +103,14 @@ Public Class RegistroTests
         Assert.True(dr.Read())
         Assert.Equal(4D, CDec(dr("CANTIDADCOMPRA")))
         dr.Close()
+        ' A failing query is reported (headless, MsgBox throws), not returned as a purchase without lines.
+        Ejecutar("DROP TABLE IVA")
+        Try
+            Assert.ThrowsAny(Of Exception)(Function() c.DsRecorrerDetalle(codigo))
+        Finally
+            Ejecutar(Regex.Match(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TaldaRia.sql")), "CREATE TABLE IVA .*").Value &
+                     " INSERT INTO IVA VALUES (1, '10', 'IVA 10', 10, 11, 1)")
+        End Try
     End Sub
 
     <Fact>

@@ -17,7 +17,6 @@ Partial Public Class Compras
         ' an earlier result sees it overwritten.
         dtAcumulado.Rows.Clear()
         Dim Mes As String
-        Dim FechaLimite As String
         Dim Año As String
 
         Dim fechaInicio As String
@@ -82,7 +81,7 @@ Partial Public Class Compras
     ''' none does.
     ''' </summary>
     Private Shared Function GetMacAddress() As String
-        Dim mangementQuery As String = "SELECT * FROM " & "Win32_NetworkAdapterConfiguration " & "where IPEnabled = true"
+        Dim mangementQuery As String = "SELECT * FROM Win32_NetworkAdapterConfiguration where IPEnabled = true"
         Dim mangementSearcher As Management.ManagementObjectSearcher = New Management.ManagementObjectSearcher(mangementQuery)
         Dim managementObjects As Management.ManagementObjectCollection = mangementSearcher.Get()
         For Each managementObject As Management.ManagementObject In managementObjects
@@ -151,7 +150,7 @@ Partial Public Class Compras
         dtImagen.Rows.Clear()
 
         sql = ""
-        sql = "SELECT IMAGEN FROM FACTURA WHERE CODCOMPRA = " & (codigo_de_busqueda) & " AND CODPROVEEDOR = " & (codigo_proveedor) & ""
+        sql = "SELECT IMAGEN FROM FACTURA WHERE CODCOMPRA = " & codigo_de_busqueda & " AND CODPROVEEDOR = " & codigo_proveedor
         ' An error is shown and leaves the table empty.
         Try
 
@@ -196,7 +195,7 @@ Partial Public Class Compras
 
         sql = ""
         ' The argument is matched against CODIMAGEN.
-        sql = "SELECT IMAGEN FROM MOVIIMAGENDET WHERE CODIMAGEN = " & (codigo_empresa) & " "
+        sql = "SELECT IMAGEN FROM MOVIIMAGENDET WHERE CODIMAGEN = " & codigo_empresa & " "
 
         Try
 
@@ -218,7 +217,7 @@ Partial Public Class Compras
         Try
             dig.Abrir(sqlc)
             Dim FilaActual, ConPrecio As Long
-            For FilaActual = 0 To dtImagen.Rows.Count - 1 Step 1
+            For FilaActual = 0 To dtImagen.Rows.Count - 1
                 ' A failing row is reported and the loop goes on. The method still returns True.
                 Try
 
@@ -275,7 +274,7 @@ Partial Public Class Compras
             ' MAX is read once and then incremented locally. With a MAX of 40, the inserted rows
             ' get 41, 42 and so on.
             Max_Digitalizacion = funcion.ExecuteScalar_Dig("SELECT ISNULL(MAX(CODIMAGEN),0) FROM MOVIIMAGEN")
-            For FilaActual = 0 To dtImagen.Rows.Count - 1 Step 1
+            For FilaActual = 0 To dtImagen.Rows.Count - 1
                 If funcion.ExecuteScalar_Dig("SELECT ISNULL(NOMBRE,'') AS NOMBRE FROM MOVIIMAGENDET WHERE NOMBRE = '" & Replace(dtImagen.Rows(FilaActual).Item("Nombre") & "", "'", "''") & "'").Length = 0 Then
                     Max_Digitalizacion = Max_Digitalizacion + 1
                     sql = ""

@@ -122,8 +122,8 @@ Partial Public Class Compras
                 sql = sql & " " & _
                              "INSERT INTO COMPRASDETALLE(CODPRODUCTO, CODCOMPRA, COSTOBRUTO, COSTOPROMEDIO, " & _
                              "COSTOPROMEDIOMAESTRO, CANTIDADCOMPRA, IVA, COSTOUNITARIO,FECGRA, [DESC], CODSUCURSAL) " & _
-                             " VALUES (" & detalles.Rows(i).Item("Codproducto") & ", " & num_codigo & ", " & "" & costoBruto & ", " & costo_promedio & ", " & costoppmaestro & "," & "" & cantidad & ", " & "" & poriva & _
-                             ", " & "" & costo & ",GETDATE(), " & porcendes & ", " & detalles.Rows(i).Item("CodSucursal") & ") " & vbCrLf
+                             " VALUES (" & detalles.Rows(i).Item("Codproducto") & ", " & num_codigo & ", " & costoBruto & ", " & costo_promedio & ", " & costoppmaestro & "," & cantidad & ", " & poriva & _
+                             ", " & costo & ",GETDATE(), " & porcendes & ", " & detalles.Rows(i).Item("CodSucursal") & ") " & vbCrLf
 
                 sql = sql & " " & _
                             "UPDATE PRODUCTOS SET COSTOANTERIOR = ULTIMOCOSTO, " & _
@@ -192,7 +192,7 @@ Partial Public Class Compras
                 sql = ""
                 sql = "INSERT INTO FACTURAPAGAR(CODCOMPRA, NUMEROCUOTA, CODUSUARIO, CODEMPRESA, FECHAVCTO, " & _
                                "IMPORTECUOTA, SALDOCUOTA, FECGRA) VALUES " & _
-                                "(" & num_codigo & ", " & detpaganza.Rows(i).Item("cuota") & ", " & codigo_usuario & ", " & "" & codigo_empresa & ", '" & detpaganza.Rows(i).Item("vencimiento").ToString.Replace("'", "''") & "', " & "" & importe & ", " & importe & ",GETDATE())"
+                                "(" & num_codigo & ", " & detpaganza.Rows(i).Item("cuota") & ", " & codigo_usuario & ", " & codigo_empresa & ", '" & detpaganza.Rows(i).Item("vencimiento").ToString.Replace("'", "''") & "', " & importe & ", " & importe & ",GETDATE())"
 
                 cmd.CommandText = sql
                 cmd.CommandTimeout = 150000
@@ -226,7 +226,7 @@ Partial Public Class Compras
 
             'calculando el concepto para el pago de la ORDEN DE   PAGO
 
-            sql = "SELECT MAX(NROORDEN) AS MAXORDEN FROM ORDENPAGO WHERE CODEMPRESA = " & codigo_empresa & ""
+            sql = "SELECT MAX(NROORDEN) AS MAXORDEN FROM ORDENPAGO WHERE CODEMPRESA = " & codigo_empresa
 
             cmd.CommandText = sql
             cmd.CommandTimeout = 150000
@@ -269,7 +269,7 @@ Partial Public Class Compras
                 sql = ""
 
                 sql = "INSERT INTO COMPRASORDENCOMPRA(CODDETORDEN, CODORDENCOMPRA, CODCOMPRA)" & _
-                     " VALUES(" & num_CODDETORDEN & ", " & detOrdenCompra.Rows(i).Item("CODORDENCOMPRA") & ", " & "" & num_codigo & ")"
+                     " VALUES(" & num_CODDETORDEN & ", " & detOrdenCompra.Rows(i).Item("CODORDENCOMPRA") & ", " & num_codigo & ")"
 
                 cmd.CommandText = sql
                 cmd.CommandTimeout = 150000
@@ -297,7 +297,7 @@ Partial Public Class Compras
                 sql = ""
 
                 sql = "INSERT INTO COMPRASGASTOS(CODCOMPRA, CODGASTO, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE)" & _
-                      " VALUES(" & num_codigo & ", " & detGastoCompra.Rows(i).Item("CODGASTO") & ", " & "" & detGastoCompra.Rows(i).Item("CODMONEDA") & ", " & "" & cotizacion1g & ", " & cotizacion2g & ", " & importeg & ")"
+                      " VALUES(" & num_codigo & ", " & detGastoCompra.Rows(i).Item("CODGASTO") & ", " & detGastoCompra.Rows(i).Item("CODMONEDA") & ", " & cotizacion1g & ", " & cotizacion2g & ", " & importeg & ")"
 
                 cmd.CommandText = sql
                 cmd.CommandTimeout = 150000
@@ -315,7 +315,7 @@ Partial Public Class Compras
                 sql = ""
 
                 sql = "INSERT INTO COMPRASPORCENPRECIO(CODCOMPRA, CODTIPOCLIENTE, PORCENTAJERECARGO, CODUSUARIO, CODEMPRESA, FECGRA) " & _
-                      "VALUES(" & num_codigo & ", " & detPorcentajePrecio.Rows(i).Item("CODTIPOCLIENTE") & ", " & "" & porcentaje & ", " & "" & codigo_usuario & ", " & "" & codigo_empresa & ", GETDATE())"
+                      "VALUES(" & num_codigo & ", " & detPorcentajePrecio.Rows(i).Item("CODTIPOCLIENTE") & ", " & porcentaje & ", " & codigo_usuario & ", " & codigo_empresa & ", GETDATE())"
 
                 cmd.CommandText = sql
                 cmd.CommandTimeout = 150000
@@ -420,16 +420,16 @@ Partial Public Class Compras
                             " END " & _
                             " INSERT INTO TPY(CODTPY,CODCOMPRA,CODSUCURSAL,CODPRODUCTO,NUMTPY,CANTIDAD,FECGRA, " & _
                             " CODUSUARIO,CODEMPRESA,ESTADO,FECHACOMPRA) " & _
-                            " VALUES(@COD," & num_codigo & "," & codigo_sucursal & "," & "" & detTarjeta.Rows(i).Item("CodProducto") & ",@CODIGO,1,GETDATE()," & "" & codigo_usuario & "," & codigo_empresa & ",0,'" & Replace(fecha_compra, "'", "''") & "') " & _
+                            " VALUES(@COD," & num_codigo & "," & codigo_sucursal & "," & detTarjeta.Rows(i).Item("CodProducto") & ",@CODIGO,1,GETDATE()," & codigo_usuario & "," & codigo_empresa & ",0,'" & Replace(fecha_compra, "'", "''") & "') " & _
                             "INSERT INTO TPYSTOCK(CODTPY,CODPRODUCTO,NUMPTY,CODSUCURSAL,CODCOMPRA, " & _
                             "CODVENTA,CODDEVOLUCION,CODAJUSTE,CODTRANSFERENCIA,ESTADO,FECHAULTIMOMOV) " & _
-                            "VALUES(@CODTPY," & detTarjeta.Rows(i).Item("CodProducto") & ",@CODIGO," & codigo_sucursal & "," & "" & num_codigo & ",NULL,NULL,NULL,NULL,0,'" & Replace(fecha_compra, "'", "''") & "') " & _
+                            "VALUES(@CODTPY," & detTarjeta.Rows(i).Item("CodProducto") & ",@CODIGO," & codigo_sucursal & "," & num_codigo & ",NULL,NULL,NULL,NULL,0,'" & Replace(fecha_compra, "'", "''") & "') " & _
                             " SET @UNO = @UNO + 1 " & _
                             " END " & vbCrLf
 
                 sql &= "SET @COD = (SELECT ISNULL(MAX(CODRANGO),0) + 1 FROM COMPRASDETALLERANGOS) " & _
                       " INSERT INTO COMPRASDETALLERANGOS(CODRANGO,CODCOMPRA,CODPRODUCTO,RANGO1,RANGO2,CANTIDAD)" & _
-                      " VALUES(@COD," & num_codigo & "," & detTarjeta.Rows(i).Item("CodProducto") & ",'" & "" & detTarjeta.Rows(i).Item("DesdeCodigo").ToString.Replace("'", "''") & "','" & detTarjeta.Rows(i).Item("HastaCodigo").ToString.Replace("'", "''") & "'," & "" & detTarjeta.Rows(i).Item("Cantidad") & ")"
+                      " VALUES(@COD," & num_codigo & "," & detTarjeta.Rows(i).Item("CodProducto") & ",'" & detTarjeta.Rows(i).Item("DesdeCodigo").ToString.Replace("'", "''") & "','" & detTarjeta.Rows(i).Item("HastaCodigo").ToString.Replace("'", "''") & "'," & detTarjeta.Rows(i).Item("Cantidad") & ")"
 
                 cmd.CommandText = sql
                 cmd.CommandTimeout = 1500000
@@ -452,10 +452,10 @@ Partial Public Class Compras
                       "SET @CODIGO = (SELECT ISNULL(MAX(CODEQUIPO),0) + 1 FROM EQUIPOS )" & _
                       "SET @CODIGOS = (SELECT ISNULL(MAX(CODEQUIPO),0) + 1 FROM EQUIPOSSTOCK )" & _
                       "INSERT INTO EQUIPOS(CODEQUIPO,CODCOMPRA,CODSUCURSAL,CODPRODUCTO,ESN,CANTIDAD,ESTADO,FECGRA,CODUSUARIO,CODEMPRESA,FECHACOMPRA)" & _
-                      "VALUES(@CODIGO," & "" & num_codigo & "," & "" & codigo_sucursal & "," & "" & detDsn.Rows(i).Item("CodProducto") & ",'" & detDsn.Rows(i).Item("ESN").ToString.Replace("'", "''") & "'," & "" & cantidad & ",0,GETDATE()," & "" & codigo_usuario & "," & "" & codigo_empresa & "" & ",'" & Replace(fecha_compra, "'", "''") & "') " & vbCrLf
+                      "VALUES(@CODIGO," & num_codigo & "," & codigo_sucursal & "," & detDsn.Rows(i).Item("CodProducto") & ",'" & detDsn.Rows(i).Item("ESN").ToString.Replace("'", "''") & "'," & cantidad & ",0,GETDATE()," & codigo_usuario & "," & codigo_empresa & ",'" & Replace(fecha_compra, "'", "''") & "') " & vbCrLf
 
                 sql &= "INSERT INTO EQUIPOSSTOCK(CODEQUIPO,CODPRODUCTO,ESN,CODSUCURSAL,CODCOMPRA,CODVENTA,CODDEVOLUCION,CODAJUSTE,CODTRANSFERENCIA,ESTADO,FECHAULTIMOMOV)" & _
-                       "VALUES(@CODIGOS," & "" & detDsn.Rows(i).Item("CodProducto") & ",'" & detDsn.Rows(i).Item("ESN").ToString.Replace("'", "''") & "'," & "" & codigo_sucursal & "," & "" & num_codigo & ",NULL,NULL,NULL,NULL,0,'" & Replace(fecha_compra, "'", "''") & "')"
+                       "VALUES(@CODIGOS," & detDsn.Rows(i).Item("CodProducto") & ",'" & detDsn.Rows(i).Item("ESN").ToString.Replace("'", "''") & "'," & codigo_sucursal & "," & num_codigo & ",NULL,NULL,NULL,NULL,0,'" & Replace(fecha_compra, "'", "''") & "')"
 
                 cmd.CommandText = sql
                 cmd.CommandTimeout = 1500000
@@ -477,10 +477,10 @@ Partial Public Class Compras
                       "SET @CODIGO = (SELECT ISNULL(MAX(CODSIMCARD),0) + 1 FROM SIMCARD )" & _
                       "SET @CODIGOS = (SELECT ISNULL(MAX(CODSIMCARD),0) + 1 FROM SIMCCARDSTOCK )" & _
                       "INSERT INTO SIMCARD(CODSIMCARD,CODCOMPRA,CODSUCURSAL,CODPRODUCTO,NUMSIMCARD,CANTIDAD,FECHACOMPRA,FECGRA,ESTADO,CODUSUARIO,CODEMPRESA)" & _
-                      "VALUES(@CODIGO," & "" & num_codigo & "," & "" & codigo_sucursal & "," & "" & detSimcard.Rows(i).Item("CodProducto") & ",'" & detSimcard.Rows(i).Item("NUMSIMCARD").ToString.Replace("'", "''") & "'," & "" & cantidad & ",'" & "" & Replace(fecha_compra, "'", "''") & "',GETDATE(),0," & "" & codigo_usuario & "," & "" & codigo_empresa & ")" & vbCrLf
+                      "VALUES(@CODIGO," & num_codigo & "," & codigo_sucursal & "," & detSimcard.Rows(i).Item("CodProducto") & ",'" & detSimcard.Rows(i).Item("NUMSIMCARD").ToString.Replace("'", "''") & "'," & cantidad & ",'" & Replace(fecha_compra, "'", "''") & "',GETDATE(),0," & codigo_usuario & "," & codigo_empresa & ")" & vbCrLf
 
                 sql &= "INSERT INTO SIMCCARDSTOCK(CODSIMCARD,CODPRODUCTO,NUMSINCARD,CODSUCURSAL,CODCOMPRA,CODVENTA,CODDEVOLUCION,CODAJUSTE,CODTRANSFERENCIA,ESTADO,FECHAULTIMOMOV) " & _
-                        "VALUES(@CODIGOS," & "" & detSimcard.Rows(i).Item("CodProducto") & ",'" & detSimcard.Rows(i).Item("NUMSIMCARD").ToString.Replace("'", "''") & "'," & "" & codigo_sucursal & "," & "" & num_codigo & ",NULL,NULL,NULL,NULL,0,'" & Replace(fecha_compra, "'", "''") & "')"
+                        "VALUES(@CODIGOS," & detSimcard.Rows(i).Item("CodProducto") & ",'" & detSimcard.Rows(i).Item("NUMSIMCARD").ToString.Replace("'", "''") & "'," & codigo_sucursal & "," & num_codigo & ",NULL,NULL,NULL,NULL,0,'" & Replace(fecha_compra, "'", "''") & "')"
 
                 cmd.CommandText = sql
                 cmd.CommandTimeout = 1500000
@@ -559,7 +559,7 @@ Partial Public Class Compras
 
                 sql = ""
                 sql = "INSERT INTO COMPRASFORMAPAGO(CODPAGO, CODCOMPRA, CODTIPOPAGO, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, CODEGRESO)" & _
-                      " VALUES(" & detFormaPago.Rows(i).Item("LIN") & ", " & num_codigo & ", " & detFormaPago.Rows(i).Item("CODTIPOPAGO") & ", " & "" & detFormaPago.Rows(i).Item("CODMONEDA") & ", " & "" & cotizacion1g & ", " & cotizacion2g & ", " & "" & importeg & ", " & num_codpago & ") "
+                      " VALUES(" & detFormaPago.Rows(i).Item("LIN") & ", " & num_codigo & ", " & detFormaPago.Rows(i).Item("CODTIPOPAGO") & ", " & detFormaPago.Rows(i).Item("CODMONEDA") & ", " & cotizacion1g & ", " & cotizacion2g & ", " & importeg & ", " & num_codpago & ") "
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
 
@@ -625,7 +625,7 @@ Partial Public Class Compras
 
                         sql = sql & "UPDATE CHEQUERA SET ULTIMONUMERO =  @NUMEROCOMPROBANTE " & _
                                      "WHERE CODTIPOCHEQUE = " & detCheque.Rows(i).Item("CODTIPOCHEQUE") & " AND CODEMPRESA = " & codigo_empresa & " " & _
-                                      "AND NUMCUENTA = '" & detCheque.Rows(i).Item("CUENTA").ToString.Replace("'", "''") & "' AND CODBANCO = " & detCheque.Rows(i).Item("CODBANCO") & ""
+                                      "AND NUMCUENTA = '" & detCheque.Rows(i).Item("CUENTA").ToString.Replace("'", "''") & "' AND CODBANCO = " & detCheque.Rows(i).Item("CODBANCO")
 
                     End If
 
@@ -654,7 +654,7 @@ Partial Public Class Compras
                 sql = ""
                 sql = "DECLARE @CODAFECTADA NUMERIC(18) SET @CODAFECTADA = (SELECT ISNULL(MAX(CODAFECTADA),0) + 1 FROM ORDENPAGOCHEQUE) " & _
                       "INSERT INTO ORDENPAGOCHEQUE(CODAFECTADA, CODDEBITO, NROORDEN, CODEMPRESA, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, IMPORTEPAGO) " & _
-                      "VALUES (@CODAFECTADA, " & num_coddebito & ", " & num_pagogastos & ", " & codigo_empresa & ", " & row("CODMONEDA") & ", " & "" & cotizacion1g & ", " & cotizacion2g & ", " & "" & importeg & ", " & importeg & ")"
+                      "VALUES (@CODAFECTADA, " & num_coddebito & ", " & num_pagogastos & ", " & codigo_empresa & ", " & row("CODMONEDA") & ", " & cotizacion1g & ", " & cotizacion2g & ", " & importeg & ", " & importeg & ")"
 
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
@@ -687,8 +687,8 @@ Partial Public Class Compras
 
                 sql = "INSERT COMPRASTARJETAS(CODPAGO, CODCOMPRA, CODTARJETA, NUMTARJETA, IMPORTE, " & _
                          "CODMONEDA, COTIZACION1, COTIZACION2) " & _
-                         "VALUES(" & indexFp & ", " & num_codigo & ", " & detFPTarjeta.Rows(i).Item("CODTARJETA") & ", " & "" & detFPTarjeta.Rows(i).Item("NUMERO") & ", " & importeg & _
-                         ", " & "" & row("CODMONEDA") & ", " & "" & cotizacion1g & ", " & cotizacion2g & ") "
+                         "VALUES(" & indexFp & ", " & num_codigo & ", " & detFPTarjeta.Rows(i).Item("CODTARJETA") & ", " & detFPTarjeta.Rows(i).Item("NUMERO") & ", " & importeg & _
+                         ", " & row("CODMONEDA") & ", " & cotizacion1g & ", " & cotizacion2g & ") "
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
 
@@ -718,8 +718,8 @@ Partial Public Class Compras
 
                 sql = "INSERT COMPRASNOTACREDITO(CODPAGO, CODCOMPRA, CODCOMPROBANTE, NUMNOTACREDITO, IMPORTE, " & _
                          "CODMONEDA, COTIZACION1, COTIZACION2) " & _
-                         "VALUES(" & indexFp & ", " & num_codigo & ", " & num_codtarjeta & ", " & "" & detNotaCredito.Rows(i).Item("NUMERO") & ", " & importeg & _
-                         ", " & "" & row("CODMONEDA") & ", " & "" & cotizacion1g & ", " & cotizacion2g & ") "
+                         "VALUES(" & indexFp & ", " & num_codigo & ", " & num_codtarjeta & ", " & detNotaCredito.Rows(i).Item("NUMERO") & ", " & importeg & _
+                         ", " & row("CODMONEDA") & ", " & cotizacion1g & ", " & cotizacion2g & ") "
 
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
@@ -751,9 +751,9 @@ Partial Public Class Compras
                 "INSERT INTO PAGORETENCION (CODRETEN, CODUSUARIO, CODEMPRESA, CODSUCURSAL, NUMRETEN, FECHA, " & vbCrLf &
                 " CONCEPTO, VALORRENTA, VALORRENTA2, EXENTA, VALORIVA, MONTO, BASE, IMPORTE, RESPONSABLE, RUCCI, FECGRA, " & vbCrLf &
                 " CODPROVEEDOR, CODMONEDA, COTIZACION1, COTIZACION2, NROTIMBRADO, FECHAEMISION, NUMEROEMISION, ESTADO, MONTORENTA, MONTOIVA, CODCOMPROBANTE) " & vbCrLf &
-                " VALUES (@CODIGO, " & codigo_usuario & ", " & codigo_empresa & ", " & codigo_sucursal & ", " & "" & "'" & detRetencion.Rows(i).Item("NUMERORET").ToString.Replace("'", "''") & "', " & "" & "'" & detRetencion.Rows(i).Item("FECHARET").ToString.Replace("'", "''") & "', " & "" & "" & vbCrLf &
-                " 'RETENCION GENERADA POR COMPRA STOCK', " & 0 & ", " & 0 & ", @TOTALEXENTA, @TOTALIVA, @TOTALCOMPRA, @TOTALGRAVADA, " & importeg & ", " & " '" & Replace(desResponsable, "'", "''") & "', '" & Replace(desUsuario, "'", "''") & "', GETDATE(), " & codigo_proveedor & " ," & codigo_moneda & ", " & cotizacion1g & ", " & cotizacion2g & ", @TIMBRADO, " & "" & vbCrLf &
-                " '" & detRetencion.Rows(i).Item("FECHARET").ToString.Replace("'", "''") & "', " & "" & "SUBSTRING('" & detRetencion.Rows(i).Item("NUMERORET").ToString.Replace("'", "''") & "', 7,7), " & 0 & ", " & 0 & ", " & importeg & ", " & "" & detRetencion.Rows(i).Item("CODCOMPROBANTERET") & " )" & vbCrLf &
+                " VALUES (@CODIGO, " & codigo_usuario & ", " & codigo_empresa & ", " & codigo_sucursal & ", " & "'" & detRetencion.Rows(i).Item("NUMERORET").ToString.Replace("'", "''") & "', " & "'" & detRetencion.Rows(i).Item("FECHARET").ToString.Replace("'", "''") & "', " & vbCrLf &
+                " 'RETENCION GENERADA POR COMPRA STOCK', " & 0 & ", " & 0 & ", @TOTALEXENTA, @TOTALIVA, @TOTALCOMPRA, @TOTALGRAVADA, " & importeg & ", " & " '" & Replace(desResponsable, "'", "''") & "', '" & Replace(desUsuario, "'", "''") & "', GETDATE(), " & codigo_proveedor & " ," & codigo_moneda & ", " & cotizacion1g & ", " & cotizacion2g & ", @TIMBRADO, " & vbCrLf &
+                " '" & detRetencion.Rows(i).Item("FECHARET").ToString.Replace("'", "''") & "', " & "SUBSTRING('" & detRetencion.Rows(i).Item("NUMERORET").ToString.Replace("'", "''") & "', 7,7), " & 0 & ", " & 0 & ", " & importeg & ", " & detRetencion.Rows(i).Item("CODCOMPROBANTERET") & " )" & vbCrLf &
                 "UPDATE DETPC SET ULTIMO =  SUBSTRING('" & detRetencion.Rows(i).Item("NUMERORET").ToString.Replace("'", "''") & "', 7,7) " & vbCrLf &
                 "WHERE IP = '" & Replace(IPmaquina, "'", "''") & "' AND CODEMPRESA = " & codigo_empresa & "  " & vbCrLf & _
                 "AND CODSUCURSAL = " & CodSucursalLogin & " AND CODCOMPROBANTE = " & detRetencion.Rows(i).Item("CODCOMPROBANTERET") & "  " & vbCrLf & _
@@ -784,8 +784,8 @@ Partial Public Class Compras
                 sql = ""
                 sql = "INSERT COMPRASRETENCION(CODPAGO, CODCOMPRA, CODRETEN, IMPORTE, " & _
                          "CODMONEDA, COTIZACION1, COTIZACION2) " & _
-                         "VALUES(" & indexFp & ", " & num_codigo & ", " & codigoretencion & ", " & "" & "" & importeg & _
-                         ", " & "" & row("CODMONEDA") & ", " & "" & cotizacion1g & ", " & cotizacion2g & ") "
+                         "VALUES(" & indexFp & ", " & num_codigo & ", " & codigoretencion & ", " & importeg & _
+                         ", " & row("CODMONEDA") & ", " & cotizacion1g & ", " & cotizacion2g & ") "
 
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
@@ -796,10 +796,7 @@ Partial Public Class Compras
             Dim desComprobante As String = funcion.Descripcion_Tabla("DESCOMPROBANTE", "TIPOCOMPROBANTE", "CODCOMPROBANTE", codigo_comprobante, codigo_empresa) & " "
             Dim nroComprobante As String = numero_compra & " "
             Dim desMoneda As String = funcion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codigo_moneda, codigo_empresa)
-            Dim vcotizacion1 As String = cotizacion1
-            Dim vcotizacion2 As String = cotizacion2
-            Dim vFechaComprobante As String = fecha_compra
-            auditoria.InsertarMovimiento("Compras", desSucursal, desComprobante, nroComprobante, desMoneda, vcotizacion1, vcotizacion2, vFechaComprobante, Now.ToShortDateString, "", total_compra, detalles.Rows.Count, 1, 0, 0, codigo_usuario, codigo_empresa, cmd)
+            auditoria.InsertarMovimiento("Compras", desSucursal, desComprobante, nroComprobante, desMoneda, cotizacion1, cotizacion2, fecha_compra, Now.ToShortDateString, "", total_compra, detalles.Rows.Count, 1, 0, 0, codigo_usuario, codigo_empresa, cmd)
 
             myTrans.Commit()
 

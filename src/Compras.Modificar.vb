@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports Funcion.Funciones
 Imports System
 
 Partial Public Class Compras
@@ -44,7 +43,7 @@ Partial Public Class Compras
             sql = ""
             ' Takes a copy of the old item lines before the DELETE below removes them.
             sql = "SELECT * FROM COMPRASDETALLE " & _
-            "WHERE CODCOMPRA = " & cod_compra & ""
+            "WHERE CODCOMPRA = " & cod_compra
             cmd.CommandText = sql
             dr = cmd.ExecuteReader
             tDatos = New DataTable("detanterior")
@@ -85,7 +84,7 @@ Partial Public Class Compras
             cmd.ExecuteNonQuery()
             sql = ""
             sql = "DELETE FROM COMPRASDETALLE " & _
-            "WHERE CODCOMPRA = " & cod_compra & ""
+            "WHERE CODCOMPRA = " & cod_compra
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
@@ -194,7 +193,7 @@ Partial Public Class Compras
                 "VALUES(@CODIGO," & cod_compra & ", " & codigo_sucursal & ", " & _
                 "@CODPRODUCTO, @NUMTPY," & _
                 "@CANTIDAD,GETDATE()," & codigo_usuario & ", " & _
-                "" & codigo_empresa & ",0,@FECHACOMPRA)"
+                codigo_empresa & ",0,@FECHACOMPRA)"
 
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
@@ -228,7 +227,7 @@ Partial Public Class Compras
             sql = ""
             ' Instalments are replaced in full. SALDOCUOTA is reset to the full instalment amount
             ' on every save.
-            sql = "DELETE FROM FACTURAPAGAR WHERE CODCOMPRA = " & cod_compra & ""
+            sql = "DELETE FROM FACTURAPAGAR WHERE CODCOMPRA = " & cod_compra
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
             For I = 0 To detpaganza.Rows.Count - 1
@@ -253,7 +252,7 @@ Partial Public Class Compras
             Next
 
             sql = ""
-            sql = "DELETE FROM COMPRASORDENCOMPRA WHERE CODCOMPRA = " & cod_compra & ""
+            sql = "DELETE FROM COMPRASORDENCOMPRA WHERE CODCOMPRA = " & cod_compra
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
@@ -273,7 +272,7 @@ Partial Public Class Compras
             sql = ""
             ' Extra costs are replaced in full. Each one keeps its own currency and exchange
             ' rates.
-            sql = "DELETE FROM COMPRASGASTOS WHERE CODCOMPRA = " & cod_compra & ""
+            sql = "DELETE FROM COMPRASGASTOS WHERE CODCOMPRA = " & cod_compra
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
@@ -310,7 +309,7 @@ Partial Public Class Compras
             sql = ""
             ' The markup rows saved here are the same rows the price loop below reads from
             ' detPorcentajePrecio.
-            sql = "DELETE FROM COMPRASPORCENPRECIO WHERE CODCOMPRA = " & cod_compra & ""
+            sql = "DELETE FROM COMPRASPORCENPRECIO WHERE CODCOMPRA = " & cod_compra
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 

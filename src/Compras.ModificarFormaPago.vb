@@ -25,13 +25,12 @@ Partial Public Class Compras
                                                     ByVal numeroTimbrado As String, ByVal FechaProceso As String, ByVal desProveedor As String, ByVal CodSucursalLogin As Long, _
                                                     ByVal IPmaquina As String, ByVal pda As String, ByVal modifica_sucursal As Boolean, _
                                                     ByVal detTarjeta As DataTable, ByVal detDsn As DataTable, ByVal detSimcard As DataTable, Optional ByVal nroordenpago As String = "") As Boolean
-        Dim longdias As Integer
-        Dim codigoproveedor, I, J, VL_NCESTADO, CANCHAR As Integer
+        Dim I, J As Integer
         Dim CantArray As Long
         Dim codigorecibido As Long
 
         'PARA DEBITOS
-        Dim codigoDebito, DiferenciaOrdenPago As Long
+        Dim codigoDebito As Long
         Dim codigoDebitoFinal As Long
         ' Holds at most 10000 debit codes (indexes 0 to 9999). More cheque rows on one purchase
         ' overflow the array, and the resulting exception rolls the whole change back.
@@ -65,7 +64,6 @@ Partial Public Class Compras
         Try
 
             sql = ""
-            sql = ""
 
             'EMPIEZO MODIFICANDO LA COMPRA
             sql = "UPDATE COMPRAS SET " & _
@@ -92,7 +90,7 @@ Partial Public Class Compras
             sql = ""
             ' Debit codes must be read before the delete below, because COMPRASCHEQUESEMITIDOS is
             ' what links this purchase to its debits.
-            sql = "SELECT CODDEBITO AS CODDEBITO FROM COMPRASCHEQUESEMITIDOS WHERE CODCOMPRA = " & codCompras & ""
+            sql = "SELECT CODDEBITO AS CODDEBITO FROM COMPRASCHEQUESEMITIDOS WHERE CODCOMPRA = " & codCompras
             cmd.CommandText = sql
             dr = cmd.ExecuteReader()
             While dr.Read()
@@ -105,7 +103,7 @@ Partial Public Class Compras
             'ELIMINO LOS REGISTROS DE CHEQUESDEBITOS
 
             sql = ""
-            sql = "DELETE FROM COMPRASCHEQUESEMITIDOS WHERE CODCOMPRA = " & codCompras & ""
+            sql = "DELETE FROM COMPRASCHEQUESEMITIDOS WHERE CODCOMPRA = " & codCompras
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
@@ -116,7 +114,7 @@ Partial Public Class Compras
                 'Para esto debo comparar el importe del débito con el importe de la tabla ordenpagocheque y realizar las operaciones
                 'de modificación
 
-                For I = 0 To CType(CantArray - 1, Long)
+                For I = 0 To CantArray - 1
 
                     'Me fijo si la diferencia entre importe del débito y de la tabla ordenpagocheque es mayor que cero,
                     sql = ""
@@ -153,14 +151,14 @@ Partial Public Class Compras
             sql = ""
             ' Credit notes and card payments are written again below from detNotaCredito and
             ' detFPTarjeta.
-            sql = "DELETE FROM COMPRASNOTACREDITO WHERE CODCOMPRA = " & codCompras & ""
+            sql = "DELETE FROM COMPRASNOTACREDITO WHERE CODCOMPRA = " & codCompras
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
 
             'ELIMINO EL PAGO DE TARJETA
             sql = ""
-            sql = "DELETE FROM COMPRASTARJETAS WHERE CODCOMPRA = " & codCompras & ""
+            sql = "DELETE FROM COMPRASTARJETAS WHERE CODCOMPRA = " & codCompras
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
@@ -176,7 +174,7 @@ Partial Public Class Compras
             da.Fill(dtRetenciones)
 
             sql = ""
-            sql = "DELETE FROM COMPRASRETENCION WHERE CODCOMPRA = " & codCompras & ""
+            sql = "DELETE FROM COMPRASRETENCION WHERE CODCOMPRA = " & codCompras
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
@@ -192,7 +190,7 @@ Partial Public Class Compras
 
             'ELIMINO LA FORMA DE PAGO
             sql = ""
-            sql = "DELETE FROM COMPRASFORMAPAGO WHERE CODCOMPRA = " & codCompras & ""
+            sql = "DELETE FROM COMPRASFORMAPAGO WHERE CODCOMPRA = " & codCompras
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
@@ -476,7 +474,7 @@ Partial Public Class Compras
                 sql = "DECLARE @CODAFECTADA NUMERIC(18) " & _
                   "SET @CODAFECTADA = (SELECT ISNULL(MAX(CODAFECTADA),0) + 1 FROM ORDENPAGOCHEQUE) " & _
                   "INSERT INTO ORDENPAGOCHEQUE(CODAFECTADA, CODDEBITO, NROORDEN, CODEMPRESA, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, IMPORTEPAGO) " & _
-                  "VALUES (@CODAFECTADA, " & codigoDebitoFinal & ", @NROORDEN, " & "" & codigo_empresa & ", " & _
+                  "VALUES (@CODAFECTADA, " & codigoDebitoFinal & ", @NROORDEN, " & codigo_empresa & ", " & _
                   "@CODMONEDA, @COTIZACION1, @COTIZACION2, " & _
                   "@IMPORTE, @IMPORTE)"
 

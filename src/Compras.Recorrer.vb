@@ -121,8 +121,6 @@ Partial Public Class Compras
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
-        Finally
-
         End Try
     End Function
 
@@ -134,15 +132,13 @@ Partial Public Class Compras
         ser.Abrir(sqlc)
         cmd.Connection = Me.sqlc
         sql = ""
-        sql = "SELECT C.CODORDENCOMPRA, T.CODCOMPROBANTE, RTRIM(T.NUMTIPOCOMPRO) AS COMPROBANTE, O.NUMORDENCOMPRA FROM COMPRASORDENCOMPRA C INNER JOIN ORDENCOMPRA O ON C.CODORDENCOMPRA = O.CODORDENCOMPRA INNER JOIN TIPOCOMPROBANTE T ON O.CODCOMPROBANTE = T.CODCOMPROBANTE WHERE C.CODCOMPRA = " & codigoCompra & ""
+        sql = "SELECT C.CODORDENCOMPRA, T.CODCOMPROBANTE, RTRIM(T.NUMTIPOCOMPRO) AS COMPROBANTE, O.NUMORDENCOMPRA FROM COMPRASORDENCOMPRA C INNER JOIN ORDENCOMPRA O ON C.CODORDENCOMPRA = O.CODORDENCOMPRA INNER JOIN TIPOCOMPROBANTE T ON O.CODCOMPROBANTE = T.CODCOMPROBANTE WHERE C.CODCOMPRA = " & codigoCompra
         Try
             cmd.CommandText = sql
             dr = cmd.ExecuteReader
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
-        Finally
-
         End Try
     End Function
 
@@ -150,15 +146,13 @@ Partial Public Class Compras
         ser.Abrir(sqlc)
         cmd.Connection = Me.sqlc
         sql = ""
-        sql = "SELECT G.CODGASTO, RTRIM(G.NUMGASTO) AS NUMGASTO, RTRIM(G.DESGASTO) AS DESGASTO, M.CODMONEDA, RTRIM(M.NUMMONEDA) AS NUMMONEDA, RTRIM(M.DESMONEDA) AS DESMONEDA, COTIZACION1, COTIZACION2, IMPORTE FROM COMPRASGASTOS C INNER JOIN GASTOCOMPRA G ON C.CODGASTO = G.CODGASTO INNER JOIN MONEDA M ON C.CODMONEDA = M.CODMONEDA WHERE C.CODCOMPRA = " & codigoCompra & ""
+        sql = "SELECT G.CODGASTO, RTRIM(G.NUMGASTO) AS NUMGASTO, RTRIM(G.DESGASTO) AS DESGASTO, M.CODMONEDA, RTRIM(M.NUMMONEDA) AS NUMMONEDA, RTRIM(M.DESMONEDA) AS DESMONEDA, COTIZACION1, COTIZACION2, IMPORTE FROM COMPRASGASTOS C INNER JOIN GASTOCOMPRA G ON C.CODGASTO = G.CODGASTO INNER JOIN MONEDA M ON C.CODMONEDA = M.CODMONEDA WHERE C.CODCOMPRA = " & codigoCompra
         Try
             cmd.CommandText = sql
             dr = cmd.ExecuteReader
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
-        Finally
-
         End Try
     End Function
 
@@ -166,15 +160,13 @@ Partial Public Class Compras
         ser.Abrir(sqlc)
         cmd.Connection = Me.sqlc
         sql = ""
-        sql = "SELECT T.CODTIPOCLIENTE, RTRIM(T.NUMTIPOCLIENTE) AS NUMTIPOCLIENTE, RTRIM(T.DESTIPOCLIENTE) AS DESTIPOCLIENTE, C.PORCENTAJERECARGO AS PORCENTAJE FROM COMPRASPORCENPRECIO C INNER JOIN TIPOCLIENTE T ON C.CODTIPOCLIENTE = T.CODTIPOCLIENTE WHERE C.CODCOMPRA = " & codigoCompra & ""
+        sql = "SELECT T.CODTIPOCLIENTE, RTRIM(T.NUMTIPOCLIENTE) AS NUMTIPOCLIENTE, RTRIM(T.DESTIPOCLIENTE) AS DESTIPOCLIENTE, C.PORCENTAJERECARGO AS PORCENTAJE FROM COMPRASPORCENPRECIO C INNER JOIN TIPOCLIENTE T ON C.CODTIPOCLIENTE = T.CODTIPOCLIENTE WHERE C.CODCOMPRA = " & codigoCompra
         Try
             cmd.CommandText = sql
             dr = cmd.ExecuteReader
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
-        Finally
-
         End Try
     End Function
 
@@ -189,13 +181,9 @@ Partial Public Class Compras
         cmd.Connection = sqlc
         sql = ""
         sql = "SELECT F.CODCOMPRA, F.NUMEROCUOTA AS CUOTA, F.IMPORTECUOTA AS IMPORTE, F.FECHAVCTO AS VENCIMIENTO FROM FACTURAPAGAR F WHERE F.CODCOMPRA = " & codigo_compra & " "
-        Try
-            cmd.CommandText = sql
-            dr = cmd.ExecuteReader
-            Return dr
-        Finally
-
-        End Try
+        cmd.CommandText = sql
+        dr = cmd.ExecuteReader
+        Return dr
     End Function
 
     Public Function Productos_Datos(ByVal codigo_de_producto As Int64, ByVal codigo_empresa As Int64) As DataTable
@@ -271,7 +259,7 @@ SELECT P.CODPRODUCTO, RTRIM(P.DESPRODUCTO) AS DESPRODUCTO, P.CODFAMILIA, P.CODLI
  ISNULL(RTRIM(CAST((SELECT RTRIM(PLA.DESPLANCUENTA) AS DESCUENTA3 
  FROM PLANCUENTAS PLA WHERE P.CUENTACOSTO = PLA.CODPLANCUENTA 
  AND PLA.CODEMPRESA = @EMPRE) AS VARCHAR(40))),'') AS DESCTACOSTO 
- FROM PRODUCTOS AS P WHERE P.CODPRODUCTO = " & codigo_de_producto & " AND P.CODEMPRESA = " & codigo_empresa & ""
+ FROM PRODUCTOS AS P WHERE P.CODPRODUCTO = " & codigo_de_producto & " AND P.CODEMPRESA = " & codigo_empresa
         Try
             cmd.CommandText = sql
             da = New SqlDataAdapter(cmd)
@@ -292,7 +280,6 @@ SELECT P.CODPRODUCTO, RTRIM(P.DESPRODUCTO) AS DESPRODUCTO, P.CODFAMILIA, P.CODLI
     Public Function CargarTarjetas(codcompra As Long) As DataTable
         Dim dttarjeta As New DataTable
 
-        dttarjeta.Rows.Clear()
         ser.Abrir(sqlc)
         cmd.Connection = sqlc
         Try
@@ -314,7 +301,6 @@ SELECT P.CODPRODUCTO, RTRIM(P.DESPRODUCTO) AS DESPRODUCTO, P.CODFAMILIA, P.CODLI
         ' Productos_Datos is not cleared here.
         Dim dt As New DataTable("detEsn")
 
-        dt.Rows.Clear()
         ser.Abrir(sqlc)
         cmd.Connection = Me.sqlc
         Try
@@ -334,7 +320,6 @@ SELECT P.CODPRODUCTO, RTRIM(P.DESPRODUCTO) AS DESPRODUCTO, P.CODFAMILIA, P.CODLI
     Public Function CargarSimCard(codcompra As Long) As DataTable
         Dim dt As New DataTable("SimCard")
 
-        dt.Rows.Clear()
         ser.Abrir(sqlc)
         cmd.Connection = Me.sqlc
         Try
@@ -357,7 +342,6 @@ SELECT P.CODPRODUCTO, RTRIM(P.DESPRODUCTO) AS DESPRODUCTO, P.CODFAMILIA, P.CODLI
     ''' </summary>
     Public Function CargarRangosGenerados(codcompra As Long) As DataTable
         Dim dt As New DataTable("Rangos")
-        dt.Rows.Clear()
         ser.Abrir(sqlc)
         cmd.Connection = Me.sqlc
 

@@ -212,7 +212,6 @@ Partial Public Class Compras
         ' DsRecorrerDetalle are no longer refilled. Later DsRecorrerDetalle calls fill this table,
         ' which keeps the expense columns as well.
         dtDetalle = New DataTable("DETALLE")
-        dtDetalle.Rows.Clear()
         Dim sqlco As New BD.ABD
         ' This opens its own connection and stores it in the shared sqlc field, so later methods
         ' reuse it.
@@ -243,7 +242,6 @@ Partial Public Class Compras
             cmd = New SqlCommand(sql, sqlc)
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDetalle)
-            Dim ctdDetalle As Long = dtDetalle.Rows.Count
 
         Catch ex As Exception
             MsgBox(ex.ToString)

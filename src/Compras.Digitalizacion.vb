@@ -81,9 +81,9 @@ Partial Public Class Compras
     ''' none does.
     ''' </summary>
     Private Shared Function GetMacAddress() As String
-        Dim mangementQuery As String = "SELECT * FROM Win32_NetworkAdapterConfiguration where IPEnabled = true"
-        Dim mangementSearcher As Management.ManagementObjectSearcher = New Management.ManagementObjectSearcher(mangementQuery)
-        Dim managementObjects As Management.ManagementObjectCollection = mangementSearcher.Get()
+        Dim managementQuery As String = "SELECT * FROM Win32_NetworkAdapterConfiguration where IPEnabled = true"
+        Dim managementSearcher As Management.ManagementObjectSearcher = New Management.ManagementObjectSearcher(managementQuery)
+        Dim managementObjects As Management.ManagementObjectCollection = managementSearcher.Get()
         For Each managementObject As Management.ManagementObject In managementObjects
             Dim macAddress As String = CStr(managementObject("MacAddress"))
             If macAddress IsNot Nothing Then
@@ -189,13 +189,12 @@ Partial Public Class Compras
         Return dtImagenCodigo
     End Function
 
-    Public Function DsRecorrerImagen_Asignar_IMAGEN(ByVal codigo_empresa As Long) As DataTable
+    Public Function DsRecorrerImagen_Asignar_IMAGEN(ByVal codigo_imagen As Long) As DataTable
         dig.Abrir(sqlc)
         dtImagen.Rows.Clear()
 
         sql = ""
-        ' The argument is matched against CODIMAGEN.
-        sql = "SELECT IMAGEN FROM MOVIIMAGENDET WHERE CODIMAGEN = " & codigo_empresa & " "
+        sql = "SELECT IMAGEN FROM MOVIIMAGENDET WHERE CODIMAGEN = " & codigo_imagen & " "
 
         Try
 
@@ -216,7 +215,7 @@ Partial Public Class Compras
     Public Function insertarDigitalizacion(ByVal dtImagen As DataTable, ByVal Sucursal As Long, ByVal Usuario As Long, ByVal Empresa As Long) As Boolean
         Try
             dig.Abrir(sqlc)
-            Dim FilaActual, ConPrecio As Long
+            Dim FilaActual, CodImagen As Long
             For FilaActual = 0 To dtImagen.Rows.Count - 1
                 ' A failing row is reported and the loop goes on. The method still returns True.
                 Try
@@ -236,7 +235,7 @@ Partial Public Class Compras
                         dr = cmd.ExecuteReader
                         If dr.HasRows = True Then
                             dr.Read()
-                            ConPrecio = CLng(dr.Item("CODIGO"))
+                            CodImagen = CLng(dr.Item("CODIGO"))
                             dr.Close()
                         End If
 
@@ -244,7 +243,7 @@ Partial Public Class Compras
                         ' CODDETIMAGEN equals CODIMAGEN, giving one detail row per header. Each row
                         ' adds its own name, for example @ESCANEADO2 for row 2, after clearing the
                         ' previous one.
-                        sql = "INSERT INTO MOVIIMAGENDET (CODDETIMAGEN, CODIMAGEN, NOMBRE, FECHACREACION, FECHAMODIFICACION, IMAGEN) VALUES( " & ConPrecio & ", " & ConPrecio & ", '" & Replace(dtImagen.Rows(FilaActual).Item("NOMBRE") & "", "'", "''") & "', '" & Replace(dtImagen.Rows(FilaActual).Item("FechaCreacion") & "", "'", "''") & "', '" & Replace(dtImagen.Rows(FilaActual).Item("FechaModificacion") & "", "'", "''") & "', @ESCANEADO" & FilaActual & ") "
+                        sql = "INSERT INTO MOVIIMAGENDET (CODDETIMAGEN, CODIMAGEN, NOMBRE, FECHACREACION, FECHAMODIFICACION, IMAGEN) VALUES( " & CodImagen & ", " & CodImagen & ", '" & Replace(dtImagen.Rows(FilaActual).Item("NOMBRE") & "", "'", "''") & "', '" & Replace(dtImagen.Rows(FilaActual).Item("FechaCreacion") & "", "'", "''") & "', '" & Replace(dtImagen.Rows(FilaActual).Item("FechaModificacion") & "", "'", "''") & "', @ESCANEADO" & FilaActual & ") "
                         cmd.Connection = sqlc
                         cmd.CommandText = sql
                         cmd.Parameters.Clear()

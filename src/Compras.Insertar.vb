@@ -206,15 +206,15 @@ Partial Public Class Compras
 
             Dim estado_anulado As Long = 0
 
-            Dim codigo_fortejeta As Long
+            Dim codigo_forefectivo As Long
             Dim codigo_fortarjeta As Long
 
             '******************************* FORMAS PAGO ***********************************
-            Dim num_codpago As String
+            Dim num_codegreso As String
 
             '************ NUMERO DE ORDEN DE PAGO **************
 
-            Dim num_pagogastos As Long
+            Dim num_ordenpago As Long
 
             Dim codigodebitootro As Long
 
@@ -222,7 +222,7 @@ Partial Public Class Compras
 
             Dim num_coddebito As Long
 
-            Dim num_codtarjeta As Long
+            Dim codigo_notacredito As Long
 
             'calculando el concepto para el pago de la ORDEN DE   PAGO
 
@@ -233,13 +233,13 @@ Partial Public Class Compras
             dr = cmd.ExecuteReader
             Try
                 dr.Read()
-                num_pagogastos = dr("MAXORDEN") + 1
+                num_ordenpago = dr("MAXORDEN") + 1
             Catch
 
             Finally
                 dr.Close()
-                If num_pagogastos = 0 Then
-                    num_pagogastos = 1
+                If num_ordenpago = 0 Then
+                    num_ordenpago = 1
                 End If
             End Try
 
@@ -249,14 +249,14 @@ Partial Public Class Compras
                 sql = "UPDATE COMPRAS SET NROORDEN = @NROORDENPAGO WHERE CODCOMPRA = " & num_codigo & " AND CODEMPRESA = " & codigo_empresa & " " & vbCrLf & _
                             "UPDATE ORDENPAGO SET SALDO = SALDO - @TOTALCOMPRA " & _
                             " WHERE NROORDEN = @NROORDENPAGO AND CODEMPRESA = " & codigo_empresa & " "
-                num_pagogastos = nroordenpago
+                num_ordenpago = nroordenpago
             Else
 
                 sql = "INSERT INTO ORDENPAGO (NROORDEN, CODMONEDA, CODPROVEEDOR, CODSUCURSAL, FECORDEN, CONCEPTO, " & _
                     " IMPORTE, CODUSUARIO, CODEMPRESA, FECGRA, COTIZACION1, COTIZACION2, ESTADO, CODCOMPRA, SALDO) " & _
-                    " VALUES (" & num_pagogastos & ", " & codigo_moneda & ", " & codigo_proveedor & ", " & codigo_sucursal & ", " & _
+                    " VALUES (" & num_ordenpago & ", " & codigo_moneda & ", " & codigo_proveedor & ", " & codigo_sucursal & ", " & _
                     " '" & Replace(fecha_compra, "'", "''") & "', '" & Replace(conceptodebito, "'", "''") & "', @TOTALCOMPRA, " & codigo_usuario & "," & codigo_empresa & ", GETDATE(), @COTIZACION1, @COTIZACION2, " & estado_anulado & ", " & num_codigo & ", 0) " & vbCrLf & _
-                    " UPDATE COMPRAS SET NROORDEN = " & num_pagogastos & " WHERE CODCOMPRA = " & num_codigo & "  AND CODEMPRESA = " & codigo_empresa & " "
+                    " UPDATE COMPRAS SET NROORDEN = " & num_ordenpago & " WHERE CODCOMPRA = " & num_codigo & "  AND CODEMPRESA = " & codigo_empresa & " "
             End If
 
             cmd.CommandText = sql
@@ -323,25 +323,25 @@ Partial Public Class Compras
             Next
 
             'GUARDAR LA SUGERIDA DE VENTA DE LOS PRODUCTOS COMPRADOS
-            Dim tmyorista As String
+            Dim precio_sugerido As String
 
             For i = 0 To detalles.Rows.Count - 1
                 For j = 0 To detPorcentajePrecio.Rows.Count - 1
-                    tmyorista = "0"
+                    precio_sugerido = "0"
 
                     If detPorcentajePrecio.Rows(j).Item("CODTIPOCLIENTE") = 1 Then
-                        tmyorista = detalles.Rows(i).Item("sugemayo")
-                        tmyorista = tmyorista.Replace(".", "")
-                        tmyorista = tmyorista.Replace(",", ".")
+                        precio_sugerido = detalles.Rows(i).Item("sugemayo")
+                        precio_sugerido = precio_sugerido.Replace(".", "")
+                        precio_sugerido = precio_sugerido.Replace(",", ".")
                     End If
 
                     If detPorcentajePrecio.Rows(j).Item("CODTIPOCLIENTE") = 2 Then
-                        tmyorista = detalles.Rows(i).Item("sugedeta")
-                        tmyorista = tmyorista.Replace(".", "")
-                        tmyorista = tmyorista.Replace(",", ".")
+                        precio_sugerido = detalles.Rows(i).Item("sugedeta")
+                        precio_sugerido = precio_sugerido.Replace(".", "")
+                        precio_sugerido = precio_sugerido.Replace(",", ".")
                     End If
 
-                    If Not tmyorista = "0" Then
+                    If Not precio_sugerido = "0" Then
 
                         sql = ""
 
@@ -358,7 +358,7 @@ Partial Public Class Compras
                                 "SET	@CODMONEDA	= " & codigo_moneda & "  " & _
                                 "SET	@CODUSUARIO	= " & codigo_usuario & " " & _
                                 "SET	@CODEMPRESA	= " & codigo_empresa & " " & _
-                                "SET	@PRECIOVENTA	= " & tmyorista & " " & _
+                                "SET	@PRECIOVENTA	= " & precio_sugerido & " " & _
                                 "IF EXISTS(SELECT PRECIOVENTA FROM PRECIO  " & _
                                 "		WHERE CODTIPOCLIENTE = @CODTIPOCLIENTE " & _
                                 "		AND CODSUCURSAL = @CODSUCURSAL " & _
@@ -489,7 +489,7 @@ Partial Public Class Compras
             Next
 
             'PARA EFECTIVO Y TARJETA DE CREDITO EN COMPRA STOCK
-            codigo_fortejeta = sentFuncion.Validar_Tabla("CODFORCOBRO", "TIPOFORMACOBRO", "NUMFORCOBRO", "EFE", codigo_empresa)
+            codigo_forefectivo = sentFuncion.Validar_Tabla("CODFORCOBRO", "TIPOFORMACOBRO", "NUMFORCOBRO", "EFE", codigo_empresa)
             codigo_fortarjeta = sentFuncion.Validar_Tabla("CODFORCOBRO", "TIPOFORMACOBRO", "NUMFORCOBRO", "AV", codigo_empresa)
 
             'INSERTAR MOVIMIENTO DE DESEMBOLSO EN CAJA PARA EFECT Y CREDITO
@@ -517,13 +517,13 @@ Partial Public Class Compras
                           " SET @NUMERO = (SELECT ISNULL(MAX(CODEGRESO), 0) + 1 FROM CAJAEGRESOS ) " & _
                           " INSERT INTO CAJAEGRESOS(CODEGRESO, CODTIPOEGRESO, NUMCAJA, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2, " & _
                           " FECHAMOVIMIENTO, FECHAPROCESO, OBSERVACION, CODFORCOBRO, FECGRA, CODUSUARIO, CODEMPRESA) VALUES(@NUMERO, " & _
-                          detFormaPago.Rows(i).Item("CODCONCEPTO") & ", " & detFormaPago.Rows(i).Item("NUMCAJA") & ", " & importeg & ", " & " " & detFormaPago.Rows(i).Item("CODMONEDA") & ", " & cotizacion1g & ", " & cotizacion2g & ", '" & Replace(FechaProceso, "'", "''") & "', '" & Replace(FechaProceso, "'", "''") & "', " & " '" & Replace(conceptoDesembolso, "'", "''") & "', " & codigo_fortejeta & ", GETDATE(), " & codigo_usuario & ", " & codigo_empresa & "  ) " & _
+                          detFormaPago.Rows(i).Item("CODCONCEPTO") & ", " & detFormaPago.Rows(i).Item("NUMCAJA") & ", " & importeg & ", " & " " & detFormaPago.Rows(i).Item("CODMONEDA") & ", " & cotizacion1g & ", " & cotizacion2g & ", '" & Replace(FechaProceso, "'", "''") & "', '" & Replace(FechaProceso, "'", "''") & "', " & " '" & Replace(conceptoDesembolso, "'", "''") & "', " & codigo_forefectivo & ", GETDATE(), " & codigo_usuario & ", " & codigo_empresa & "  ) " & _
                           "SELECT @NUMERO AS NUMERO "
                     cmd.CommandText = sql
                     dr = cmd.ExecuteReader
                     Try
                         dr.Read()
-                        num_codpago = dr("NUMERO")
+                        num_codegreso = dr("NUMERO")
 
                     Catch ex As Exception
                         MsgBox(ex.ToString)
@@ -546,7 +546,7 @@ Partial Public Class Compras
                     dr = cmd.ExecuteReader
                     Try
                         dr.Read()
-                        num_codpago = dr("NUMERO")
+                        num_codegreso = dr("NUMERO")
 
                     Catch ex As Exception
                         MsgBox(ex.ToString)
@@ -554,12 +554,12 @@ Partial Public Class Compras
                         dr.Close()
                     End Try
                 Else
-                    num_codpago = "NULL"
+                    num_codegreso = "NULL"
                 End If
 
                 sql = ""
                 sql = "INSERT INTO COMPRASFORMAPAGO(CODPAGO, CODCOMPRA, CODTIPOPAGO, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, CODEGRESO)" & _
-                      " VALUES(" & detFormaPago.Rows(i).Item("LIN") & ", " & num_codigo & ", " & detFormaPago.Rows(i).Item("CODTIPOPAGO") & ", " & detFormaPago.Rows(i).Item("CODMONEDA") & ", " & cotizacion1g & ", " & cotizacion2g & ", " & importeg & ", " & num_codpago & ") "
+                      " VALUES(" & detFormaPago.Rows(i).Item("LIN") & ", " & num_codigo & ", " & detFormaPago.Rows(i).Item("CODTIPOPAGO") & ", " & detFormaPago.Rows(i).Item("CODMONEDA") & ", " & cotizacion1g & ", " & cotizacion2g & ", " & importeg & ", " & num_codegreso & ") "
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
 
@@ -654,7 +654,7 @@ Partial Public Class Compras
                 sql = ""
                 sql = "DECLARE @CODAFECTADA NUMERIC(18) SET @CODAFECTADA = (SELECT ISNULL(MAX(CODAFECTADA),0) + 1 FROM ORDENPAGOCHEQUE) " & _
                       "INSERT INTO ORDENPAGOCHEQUE(CODAFECTADA, CODDEBITO, NROORDEN, CODEMPRESA, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, IMPORTEPAGO) " & _
-                      "VALUES (@CODAFECTADA, " & num_coddebito & ", " & num_pagogastos & ", " & codigo_empresa & ", " & row("CODMONEDA") & ", " & cotizacion1g & ", " & cotizacion2g & ", " & importeg & ", " & importeg & ")"
+                      "VALUES (@CODAFECTADA, " & num_coddebito & ", " & num_ordenpago & ", " & codigo_empresa & ", " & row("CODMONEDA") & ", " & cotizacion1g & ", " & cotizacion2g & ", " & importeg & ", " & importeg & ")"
 
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
@@ -695,7 +695,7 @@ Partial Public Class Compras
 
             Next
 
-            num_codtarjeta = sentFuncion.Validar_Tabla("CODCOMPROBANTE", "TIPOCOMPROBANTE", "PAGOS = 1 AND NCREDITO", 1, codigo_empresa)
+            codigo_notacredito = sentFuncion.Validar_Tabla("CODCOMPROBANTE", "TIPOCOMPROBANTE", "PAGOS = 1 AND NCREDITO", 1, codigo_empresa)
 
             'GUARDANDO LAS NOTAS DE CREDITO
             sql = ""
@@ -718,7 +718,7 @@ Partial Public Class Compras
 
                 sql = "INSERT COMPRASNOTACREDITO(CODPAGO, CODCOMPRA, CODCOMPROBANTE, NUMNOTACREDITO, IMPORTE, " & _
                          "CODMONEDA, COTIZACION1, COTIZACION2) " & _
-                         "VALUES(" & indexFp & ", " & num_codigo & ", " & num_codtarjeta & ", " & detNotaCredito.Rows(i).Item("NUMERO") & ", " & importeg & _
+                         "VALUES(" & indexFp & ", " & num_codigo & ", " & codigo_notacredito & ", " & detNotaCredito.Rows(i).Item("NUMERO") & ", " & importeg & _
                          ", " & row("CODMONEDA") & ", " & cotizacion1g & ", " & cotizacion2g & ") "
 
                 cmd.CommandText = sql

@@ -38,7 +38,7 @@ Partial Public Class Compras
         Dim resultado As Boolean
         Dim Columna, Columna2, Columna3 As DataColumn
         Dim tDatos As DataTable
-        Dim producto As Integer
+        Dim linea As Integer
         Try
             sql = ""
             ' Takes a copy of the old item lines before the DELETE below removes them.
@@ -55,14 +55,14 @@ Partial Public Class Compras
             tDatos.Columns.Add(Columna3)
             Try
                 Do While dr.Read
-                    ' Lin is 1-based, so the row just added sits at index producto - 1.
-                    producto = tDatos.Rows.Count + 1
+                    ' Lin is 1-based, so the row just added sits at index linea - 1.
+                    linea = tDatos.Rows.Count + 1
                     Dim Fila As DataRow
                     Fila = tDatos.NewRow
-                    Fila.Item("Lin") = producto
+                    Fila.Item("Lin") = linea
                     tDatos.Rows.Add(Fila)
-                    tDatos.Rows(producto - 1).Item("Codproducto") = dr.Item("Codproducto")
-                    tDatos.Rows(producto - 1).Item("Cantidad") = dr.Item("Cantidadcompra")
+                    tDatos.Rows(linea - 1).Item("Codproducto") = dr.Item("Codproducto")
+                    tDatos.Rows(linea - 1).Item("Cantidad") = dr.Item("Cantidadcompra")
                 Loop
             Catch ex As Exception
                 ' A read error is only shown here. The method carries on with the deletes and
@@ -335,20 +335,20 @@ Partial Public Class Compras
             For I = 0 To detalles.Rows.Count - 1
                 Dim X As Integer
                 For X = 0 To detPorcentajePrecio.Rows.Count - 1
-                    Dim precioVenta As Decimal
+                    Dim costoUnitario As Decimal
                     Dim porcIncre As Decimal
-                    Dim Incremento As String
+                    Dim precioVenta As String
                     ' COSTO and PORCENTAJE are converted straight to Decimal with the current
                     ' culture, without the dot and comma replacement used for the other amounts.
-                    precioVenta = detalles.Rows(I).Item("COSTO")
+                    costoUnitario = detalles.Rows(I).Item("COSTO")
                     porcIncre = detPorcentajePrecio.Rows(X).Item("PORCENTAJE")
                     ' The price is cost plus the markup, with the markup rounded to 5 decimals. A
                     ' cost of 1000 at 30 percent gives 1000 + 300 = 1300. The result becomes a
                     ' string in the current culture, and the replaces below turn a comma decimal
                     ' into a dot for the SQL literal.
-                    Incremento = precioVenta + Math.Round((precioVenta * porcIncre) / 100, 5)
-                    Incremento = Incremento.Replace(".", "")
-                    Incremento = Incremento.Replace(",", ".")
+                    precioVenta = costoUnitario + Math.Round((costoUnitario * porcIncre) / 100, 5)
+                    precioVenta = precioVenta.Replace(".", "")
+                    precioVenta = precioVenta.Replace(",", ".")
                     sql = ""
                     ' This is an upsert on PRECIO keyed by customer type, branch, product,
                     ' currency and company. An existing price is overwritten. A new row takes the
@@ -367,7 +367,7 @@ Partial Public Class Compras
                         "SET" & vbTab & "@CODMONEDA" & vbTab & "= " & codigo_moneda & "  " & _
                         "SET" & vbTab & "@CODUSUARIO" & vbTab & "= " & codigo_usuario & " " & _
                         "SET" & vbTab & "@CODEMPRESA" & vbTab & "= " & codigo_empresa & " " & _
-                        "SET" & vbTab & "@PRECIOVENTA" & vbTab & "= " & Incremento & " " & _
+                        "SET" & vbTab & "@PRECIOVENTA" & vbTab & "= " & precioVenta & " " & _
                         "IF EXISTS(SELECT PRECIOVENTA FROM PRECIO  " & _
                                     vbTab & vbTab & "WHERE CODTIPOCLIENTE = @CODTIPOCLIENTE " & _
                                     vbTab & vbTab & "AND CODSUCURSAL = @CODSUCURSAL " & _

@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Management 'libreria para hacer el manejo de instrucciones wmi
 
 Partial Public Class Compras
-#Region " Funciones Privadas "
+#Region " Forma de Pago "
 
     ''' <summary>
     ''' Rewrites how an existing purchase was paid. Old cheques and debits, credit notes, cards,
@@ -27,7 +27,7 @@ Partial Public Class Compras
                                                     ByVal detTarjeta As DataTable, ByVal detDsn As DataTable, ByVal detSimcard As DataTable, Optional ByVal nroordenpago As String = "") As Boolean
         Dim I, J As Integer
         Dim CantArray As Long
-        Dim codigorecibido As Long
+        Dim codigoNotaCredito As Long
 
         'PARA DEBITOS
         Dim codigoDebito As Long
@@ -40,15 +40,15 @@ Partial Public Class Compras
         Dim dtRetenciones As New DataTable("RETENCIONES")
 
         dtEgresos.Clear()
-        Dim codEgreso As Long
+        Dim codFormaEfectivo As Long
         Dim codRetencion As Long
-        Dim FilaDebito As DataRow
+        Dim FilaPago As DataRow
         Dim cotizacionPago1, cotizacionPago2, importe As String
-        Dim LineaCheque As Integer
+        Dim LineaPago As Integer
         Dim codigoImprimeCheque As Byte
-        Dim Vencido As Byte
-        Dim numeroorden As String
-        Dim desgasto As String
+        Dim EstadoVencimiento As Byte
+        Dim numeroEgreso As String
+        Dim conceptoDesembolso As String
 
         ' An empty process date falls back to the purchase date for every row written below.
         If FechaProceso = "" Then
@@ -223,7 +223,7 @@ Partial Public Class Compras
             Next
 
             'OBTENGO EL CODIGO QUE IDENTIFICA AL PARAMETRO "PAGOS CON EFECTIVO"
-            codEgreso = funcion.Validar_Tabla("CODFORCOBRO", "TIPOFORMACOBRO", "NUMFORCOBRO", "EFE", codigo_empresa)
+            codFormaEfectivo = funcion.Validar_Tabla("CODFORCOBRO", "TIPOFORMACOBRO", "NUMFORCOBRO", "EFE", codigo_empresa)
 
             'COMIENZO A GRABAR NUEVAMENTE LA FORMA DE PAGO
             sql = ""
@@ -246,10 +246,10 @@ Partial Public Class Compras
 
 
                 ' Only cash lines get a CAJAEGRESOS row. Every other line is saved with CODEGRESO
-                ' NULL, signalled by the string "NULL" in numeroorden.
+                ' NULL, signalled by the string "NULL" in numeroEgreso.
                 If detFormaPago.Rows(I)("NUMTIPOPAGO") = "EFE" Then
 
-                    desgasto = "PAGO DE FACTURA Nº: " & numero_compra & desProveedor
+                    conceptoDesembolso = "PAGO DE FACTURA Nº: " & numero_compra & desProveedor
 
                     sql = ""
                     ' The new egress code is MAX + 1, or 1 on an empty table. The trailing SELECT
@@ -260,13 +260,13 @@ Partial Public Class Compras
                            " FECHAMOVIMIENTO, FECHAPROCESO, OBSERVACION, CODFORCOBRO, FECGRA, CODUSUARIO, CODEMPRESA) " & _
                    "VALUES(@NUMERO, @CODCONCEPTO, @NUMCAJA, @IMPORTE, " & _
                        " @CODMONEDA, @COTIZACION1, @COTIZACION2, @FECHAPROCESO, " & _
-                       "@FECHAPROCESO, " & " @OBSERVACION, " & codEgreso & ", GETDATE(), " & codigo_usuario & ", " & codigo_empresa & " " & _
+                       "@FECHAPROCESO, " & " @OBSERVACION, " & codFormaEfectivo & ", GETDATE(), " & codigo_usuario & ", " & codigo_empresa & " " & _
                        " ) " & _
                        "SELECT @NUMERO AS NUMERO "
 
                     cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("@FECHAPROCESO", "" & FechaProceso)
-                    cmd.Parameters.AddWithValue("@OBSERVACION", "" & desgasto)
+                    cmd.Parameters.AddWithValue("@OBSERVACION", "" & conceptoDesembolso)
                     cmd.Parameters.AddWithValue("@CODCONCEPTO", detFormaPago.Rows(I)("CODCONCEPTO"))
                     cmd.Parameters.AddWithValue("@NUMCAJA", detFormaPago.Rows(I)("NUMCAJA"))
                     cmd.Parameters.AddWithValue("@IMPORTE", importe)
@@ -280,7 +280,7 @@ Partial Public Class Compras
 
                     Try
                         dr.Read()
-                        numeroorden = CType(dr("NUMERO"), String)
+                        numeroEgreso = CType(dr("NUMERO"), String)
                     Catch ex As Exception
                         MsgBox(ex.ToString)
                     Finally
@@ -290,7 +290,7 @@ Partial Public Class Compras
 
                 Else
 
-                    numeroorden = "NULL"
+                    numeroEgreso = "NULL"
 
                 End If
 
@@ -311,10 +311,10 @@ Partial Public Class Compras
                 cmd.Parameters.AddWithValue("@COTIZACION1", cotizacionPago1)
                 cmd.Parameters.AddWithValue("@COTIZACION2", cotizacionPago2)
                 cmd.Parameters.AddWithValue("@IMPORTE", importe)
-                If numeroorden = "NULL" Then
+                If numeroEgreso = "NULL" Then
                     cmd.Parameters.AddWithValue("@CODEGRESO", DBNull.Value)
                 Else
-                    cmd.Parameters.AddWithValue("@CODEGRESO", numeroorden)
+                    cmd.Parameters.AddWithValue("@CODEGRESO", numeroEgreso)
                 End If
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
@@ -328,16 +328,16 @@ Partial Public Class Compras
             sql = ""
             For I = 0 To detCheque.Rows.Count - 1
 
-                LineaCheque = detCheque.Rows(I)("linea")
+                LineaPago = detCheque.Rows(I)("linea")
                 ' Rows.Find searches detFormaPago by its primary key, so that table needs a key
                 ' whose values match the detail rows' linea. Without a key Find throws. With no
                 ' matching line it returns Nothing, and reading the columns then fails and rolls
                 ' the whole change back.
-                FilaDebito = detFormaPago.Rows.Find(LineaCheque)
+                FilaPago = detFormaPago.Rows.Find(LineaPago)
 
-                cotizacionPago1 = FilaDebito("cotizacion1")
-                cotizacionPago2 = FilaDebito("cotizacion2")
-                importe = FilaDebito("importe")
+                cotizacionPago1 = FilaPago("cotizacion1")
+                cotizacionPago2 = FilaPago("cotizacion2")
+                importe = FilaPago("importe")
 
                 cotizacionPago1 = cotizacionPago1.Replace(".", "")
                 cotizacionPago1 = cotizacionPago1.Replace(",", ".")
@@ -353,11 +353,11 @@ Partial Public Class Compras
                 ' before it is stored with 0.
                 If CDate(detCheque.Rows(I)("VENCIMIENTO")) > CDate(fecha_compra) Then
 
-                    Vencido = 1
+                    EstadoVencimiento = 1
 
                 Else
 
-                    Vencido = 0
+                    EstadoVencimiento = 0
 
                 End If
 
@@ -413,7 +413,7 @@ Partial Public Class Compras
                            "INSERT INTO DEBITOS (CODDEBITO, NUMCUENTA, CODBANCO, CODTIPODEBITO, NUMBOLETA, FECHA, IMPORTE, NUMCEDULA, NOMBRE, APELLIDO, AUTORIZADO, CIAUTORIZADO, " & _
                             " NOMBREBENE, COTIZACION1, COTIZACION2, CODUSUARIO, CODEMPRESA, FECGRA, CODTIPOCHEQUE, FECHAVENCIMIENTO, DEBITADO, ANULADO) " & _
                             " VALUES ( @CODIGODEBITO, @CUENTA, @CODBANCO , @CODTIPODEBITO , @NUMEROCOMPROBANTE, @FECHAPROCESO, @IMPORTE, '', " & _
-                            "'', '', '', '', @BENEFICIARIO,  @COTIZACION1, @COTIZACION2, " & codigo_usuario & ", " & codigo_empresa & ", GETDATE (), @CODTIPOCHEQUE,   @VENCIMIENTO, " & Vencido & ", 0)"
+                            "'', '', '', '', @BENEFICIARIO,  @COTIZACION1, @COTIZACION2, " & codigo_usuario & ", " & codigo_empresa & ", GETDATE (), @CODTIPOCHEQUE,   @VENCIMIENTO, " & EstadoVencimiento & ", 0)"
 
                     If codigoImprimeCheque = 1 Then
 
@@ -480,7 +480,7 @@ Partial Public Class Compras
 
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@NROORDEN", nroordenpago)
-                cmd.Parameters.AddWithValue("@CODMONEDA", FilaDebito("CODMONEDA"))
+                cmd.Parameters.AddWithValue("@CODMONEDA", FilaPago("CODMONEDA"))
                 cmd.Parameters.AddWithValue("@COTIZACION1", cotizacionPago1)
                 cmd.Parameters.AddWithValue("@COTIZACION2", cotizacionPago2)
                 cmd.Parameters.AddWithValue("@IMPORTE", importe)
@@ -490,13 +490,13 @@ Partial Public Class Compras
 
 
                 sql = ""
-                ' LineaCheque links this cheque to its payment line through CODPAGO.
+                ' LineaPago links this cheque to its payment line through CODPAGO.
                 sql = "INSERT INTO COMPRASCHEQUESEMITIDOS(CODPAGO, CODCOMPRA, CODDEBITO, CODMONEDA, IMPORTE, COTIZACION1, COTIZACION2) " & _
-                      "VALUES(" & LineaCheque & ", " & codCompras & ", " & codigoDebitoFinal & ", " & _
+                      "VALUES(" & LineaPago & ", " & codCompras & ", " & codigoDebitoFinal & ", " & _
                       "@CODMONEDA, @IMPORTE, @COTIZACION1, @COTIZACION2) "
 
                 cmd.Parameters.Clear()
-                cmd.Parameters.AddWithValue("@CODMONEDA", FilaDebito("CODMONEDA"))
+                cmd.Parameters.AddWithValue("@CODMONEDA", FilaPago("CODMONEDA"))
                 cmd.Parameters.AddWithValue("@IMPORTE", importe)
                 cmd.Parameters.AddWithValue("@COTIZACION1", cotizacionPago1)
                 cmd.Parameters.AddWithValue("@COTIZACION2", cotizacionPago2)
@@ -512,12 +512,12 @@ Partial Public Class Compras
             sql = ""
             For I = 0 To detFPTarjeta.Rows.Count - 1
 
-                LineaCheque = detFPTarjeta.Rows(I)("linea")
-                FilaDebito = detFormaPago.Rows.Find(LineaCheque)
+                LineaPago = detFPTarjeta.Rows(I)("linea")
+                FilaPago = detFormaPago.Rows.Find(LineaPago)
 
-                cotizacionPago1 = FilaDebito("cotizacion1")
-                cotizacionPago2 = FilaDebito("cotizacion2")
-                importe = FilaDebito("importe")
+                cotizacionPago1 = FilaPago("cotizacion1")
+                cotizacionPago2 = FilaPago("cotizacion2")
+                importe = FilaPago("importe")
 
                 cotizacionPago1 = cotizacionPago1.Replace(".", "")
                 cotizacionPago1 = cotizacionPago1.Replace(",", ".")
@@ -528,7 +528,7 @@ Partial Public Class Compras
 
                 sql = " "
                 sql = "INSERT COMPRASTARJETAS(CODPAGO, CODCOMPRA, CODTARJETA, NUMTARJETA, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2) " & _
-                      "VALUES(" & LineaCheque & ", " & codCompras & ", @CODTARJETA, " & _
+                      "VALUES(" & LineaPago & ", " & codCompras & ", @CODTARJETA, " & _
                       "@NUMTARJETA, @IMPORTE, " & _
                       "@CODMONEDA, @COTIZACION1, @COTIZACION2) "
 
@@ -536,7 +536,7 @@ Partial Public Class Compras
                 cmd.Parameters.AddWithValue("@CODTARJETA", detFPTarjeta.Rows(I)("CODTARJETA"))
                 cmd.Parameters.AddWithValue("@NUMTARJETA", detFPTarjeta.Rows(I)("NUMERO"))
                 cmd.Parameters.AddWithValue("@IMPORTE", importe)
-                cmd.Parameters.AddWithValue("@CODMONEDA", FilaDebito("CODMONEDA"))
+                cmd.Parameters.AddWithValue("@CODMONEDA", FilaPago("CODMONEDA"))
                 cmd.Parameters.AddWithValue("@COTIZACION1", cotizacionPago1)
                 cmd.Parameters.AddWithValue("@COTIZACION2", cotizacionPago2)
                 cmd.CommandText = sql
@@ -547,17 +547,17 @@ Partial Public Class Compras
 
 
             'GRABACION DE NOTAS DE CREDITO APLICADAS
-            codigorecibido = funcion.Validar_Tabla("CODCOMPROBANTE", "TIPOCOMPROBANTE", "PAGOS = 1 AND NCREDITO", 1, codigo_empresa)
+            codigoNotaCredito = funcion.Validar_Tabla("CODCOMPROBANTE", "TIPOCOMPROBANTE", "PAGOS = 1 AND NCREDITO", 1, codigo_empresa)
 
             sql = ""
             For I = 0 To detNotaCredito.Rows.Count - 1
 
-                LineaCheque = detNotaCredito.Rows(I)("linea")
-                FilaDebito = detFormaPago.Rows.Find(LineaCheque)
+                LineaPago = detNotaCredito.Rows(I)("linea")
+                FilaPago = detFormaPago.Rows.Find(LineaPago)
 
-                cotizacionPago1 = FilaDebito("cotizacion1")
-                cotizacionPago2 = FilaDebito("cotizacion2")
-                importe = FilaDebito("importe")
+                cotizacionPago1 = FilaPago("cotizacion1")
+                cotizacionPago2 = FilaPago("cotizacion2")
+                importe = FilaPago("importe")
 
                 cotizacionPago1 = cotizacionPago1.Replace(".", "")
                 cotizacionPago1 = cotizacionPago1.Replace(",", ".")
@@ -568,14 +568,14 @@ Partial Public Class Compras
 
                 sql = ""
                 sql = "INSERT COMPRASNOTACREDITO(CODPAGO, CODCOMPRA, CODCOMPROBANTE, NUMNOTACREDITO, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2) " & _
-                      "VALUES(" & LineaCheque & ", " & codCompras & ", " & codigorecibido & ", " & _
+                      "VALUES(" & LineaPago & ", " & codCompras & ", " & codigoNotaCredito & ", " & _
                       "@NUMNOTACREDITO, @IMPORTE, " & _
                       "@CODMONEDA, @COTIZACION1, @COTIZACION2) "
 
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@NUMNOTACREDITO", detNotaCredito.Rows(I)("NUMERO"))
                 cmd.Parameters.AddWithValue("@IMPORTE", importe)
-                cmd.Parameters.AddWithValue("@CODMONEDA", FilaDebito("CODMONEDA"))
+                cmd.Parameters.AddWithValue("@CODMONEDA", FilaPago("CODMONEDA"))
                 cmd.Parameters.AddWithValue("@COTIZACION1", cotizacionPago1)
                 cmd.Parameters.AddWithValue("@COTIZACION2", cotizacionPago2)
                 cmd.CommandText = sql
@@ -588,12 +588,12 @@ Partial Public Class Compras
             sql = ""
             For I = 0 To detRetencion.Rows.Count - 1
 
-                LineaCheque = detRetencion.Rows(I)("LINEA")
-                FilaDebito = detFormaPago.Rows.Find(LineaCheque)
+                LineaPago = detRetencion.Rows(I)("LINEA")
+                FilaPago = detFormaPago.Rows.Find(LineaPago)
 
-                cotizacionPago1 = FilaDebito("cotizacion1")
-                cotizacionPago2 = FilaDebito("cotizacion2")
-                importe = FilaDebito("importe")
+                cotizacionPago1 = FilaPago("cotizacion1")
+                cotizacionPago2 = FilaPago("cotizacion2")
+                importe = FilaPago("importe")
 
                 cotizacionPago1 = cotizacionPago1.Replace(".", "")
                 cotizacionPago1 = cotizacionPago1.Replace(",", ".")
@@ -677,13 +677,13 @@ Partial Public Class Compras
 
                 sql = ""
                 sql = "INSERT COMPRASRETENCION(CODPAGO, CODCOMPRA, CODRETEN, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2) " & _
-                      "VALUES(" & LineaCheque & ", " & codCompras & ", " & codRetencion & ", " & _
+                      "VALUES(" & LineaPago & ", " & codCompras & ", " & codRetencion & ", " & _
                       "@IMPORTE, " & _
                       "@CODMONEDA, @COTIZACION1, @COTIZACION2) "
 
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@IMPORTE", importe)
-                cmd.Parameters.AddWithValue("@CODMONEDA", FilaDebito("CODMONEDA"))
+                cmd.Parameters.AddWithValue("@CODMONEDA", FilaPago("CODMONEDA"))
                 cmd.Parameters.AddWithValue("@COTIZACION1", cotizacionPago1)
                 cmd.Parameters.AddWithValue("@COTIZACION2", cotizacionPago2)
                 cmd.CommandText = sql

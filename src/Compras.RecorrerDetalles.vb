@@ -212,10 +212,10 @@ Partial Public Class Compras
         ' DsRecorrerDetalle are no longer refilled. Later DsRecorrerDetalle calls fill this table,
         ' which keeps the expense columns as well.
         dtDetalle = New DataTable("DETALLE")
-        Dim sqlco As New BD.ABD
+        Dim serTipoGasto As New BD.ABD
         ' This opens its own connection and stores it in the shared sqlc field, so later methods
         ' reuse it.
-        sqlc = sqlco.Abrir
+        sqlc = serTipoGasto.Abrir
         sql = ""
         ' A TIPOMOVIMIENTO of 0 reads as DEBE. Any other value, including NULL, reads as HABER.
         ' Branch, expense type and cost centre are outer joins defaulted to 0 or an empty string,
@@ -247,7 +247,7 @@ Partial Public Class Compras
             MsgBox(ex.ToString)
 
         Finally
-            sqlco.Cerrar(sqlc)
+            serTipoGasto.Cerrar(sqlc)
         End Try
         Return dtDetalle
     End Function

@@ -1,6 +1,6 @@
 Imports System.Drawing
 
-''' <summary>J13 to J15: invoice images in the digitalization database.</summary>
+''' <summary>Invoice images in the digitalization database, and the image conversions.</summary>
 Public Class ImagenTests
 
     Private Shared Function Bytes(largo As Integer, semilla As Integer) As Byte()

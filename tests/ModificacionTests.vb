@@ -1,4 +1,4 @@
-''' <summary>J2 Modificar and J3 ModificarFormaPagoANTERIOR on a purchase recorded by insertar.</summary>
+''' <summary>Modificar and ModificarFormaPagoANTERIOR on a purchase recorded by insertar.</summary>
 Public Class ModificacionTests
 
     Private Shared Function Modificar(codigo As Long, lineas As DataTable) As Boolean

@@ -1,4 +1,4 @@
-''' <summary>J1 and J4 to J12: a purchase recorded by insertar, then read back by each method.</summary>
+''' <summary>A purchase recorded by insertar, then read back by each method.</summary>
 Public Class RegistroTests
 
     <Fact>
